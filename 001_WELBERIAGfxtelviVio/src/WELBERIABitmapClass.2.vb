@@ -10,29 +10,6 @@ Imports System.Security.Permissions
 
 Partial Public Class WELBERIABitmapClass : Implements IDisposable
 
-    'used only by LoadBMP32ARGB
-    Private Structure BITMAPFILEHEADER 'values are LITTLE ENDIAN
-        Dim bfType As Int16
-        Dim bfSize As Int32
-        Dim bfReserved1 As Int16
-        Dim bfReserved2 As Int16
-        Dim bfOffBits As Int32
-    End Structure
-
-    Private Structure BITMAPINFOHEADER
-        Dim biSize As Int32
-        Dim biWidth As Int32
-        Dim biHeight As Int32
-        Dim biPlanes As Int16
-        Dim biBitCount As Int16
-        Dim biCompression As Int32
-        Dim biSizeImage As Int32
-        Dim biXPelsPerMeter As Int32
-        Dim biYPelsPerMeter As Int32
-        Dim biClrUsed As Int32
-        Dim biClrImportant As Int32
-    End Structure
-
     ''' <summary>
     ''' Reads an uncompressed 32-bit BMP into a Format32bppArgb Bitmap. It returns Nothing for a
     ''' missing "BM" signature, any other bit depth or compression, a non-positive size, truncated

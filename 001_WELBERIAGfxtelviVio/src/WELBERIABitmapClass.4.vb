@@ -76,7 +76,6 @@ Partial Public Class WELBERIABitmapClass
     End Function 'AlphaUnblend
 
 
-    Private Const bell_support As Double = 1.5R ' half-width of 6/4
     Private Shared Function EstimatedNightColor(ByVal a As Single, ByVal r As Single, ByVal g As Single, ByVal b As Single, ByVal MaxBlue As Integer) As ColorF
         Dim Rngl, Rngh As Single
         Rngl = r
@@ -342,7 +341,7 @@ Partial Public Class WELBERIABitmapClass
 
 
 #Region "RenderToBitmap  subs"
-    Public Function RenderToBitmapPreClear(ByVal DestBM As WELBERIABitmapClass, ByVal Paper As Color, ByVal RenderOptions As IMG_RENDEROPTIONS) As Integer
+    Public Function RenderToBitmapPreClear(ByVal DestBM As WELBERIABitmapClass, ByVal Paper As Color, Optional ByVal RenderOptions As IMG_RENDEROPTIONS = IMG_RENDEROPTIONS.ASIS) As Integer
         If DestBM Is Nothing Then Throw New System.ArgumentNullException("DestBM")
         ' Clearing first means areas the render leaves uncovered, such as borders from
         ' centring or aspect fitting, show Paper.
@@ -408,12 +407,12 @@ Partial Public Class WELBERIABitmapClass
                     ' Leaves wsc and hsc at the full destination size, stretching to fill;
                     ' scaling values not listed here do the same.
                     Case CInt(IMG_RENDEROPTIONS.SCALEFORCEAR)
-                    Case CInt(IMG_RENDEROPTIONS.SCALEKEEPAR)
+                    Case CInt(IMG_RENDEROPTIONS.KEEPASPECT)
                         zBestFit(wsc, hsc, wd, hd, ws, hs, False)
                     ' Each axis enlarges by a whole multiple or shrinks by a whole divisor: ws
                     ' = 100 into wd = 350 gives 300, ws = 350 into wd = 100 gives 100 \ 3 =
                     ' 33. Equal sizes keep the full destination size.
-                    Case IMG_RENDEROPTIONS.SCALEINT, IMG_RENDEROPTIONS.SCALEBISECT
+                    Case IMG_RENDEROPTIONS.INTSCALE, IMG_RENDEROPTIONS.SCALEBISECT
                         If wd > ws Then
                             wscale = wd \ ws
                             If wscale = 0 Then wscale = 1
@@ -436,12 +435,12 @@ Partial Public Class WELBERIABitmapClass
                             hsc = hd \ hscale
                         End If
                 End Select
-                If zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTER)) Then
+                If zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTRE)) Then
                     xd += (wd - wsc) \ 2
                     yd += (hd - hsc) \ 2
                 End If
                 wd = wsc : hd = hsc
-            ElseIf zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTER)) Then
+            ElseIf zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTRE)) Then
                 xd += (wd - ws) \ 2
                 yd += (hd - hs) \ 2
                 wd = ws : hd = hs
@@ -456,7 +455,7 @@ Partial Public Class WELBERIABitmapClass
                 If zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.TILE)) Then
                     '   tiling
                     '     compute the offset (rxi, ryi) of the tile grid relative to the destination rectangle
-                    If zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTER)) Then
+                    If zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTRE)) Then
                         If ws <= wd Then
                             rxi = ((wd - ws) \ 2) Mod ws
                             ' Centred: ws = 100 in wd = 350 gives 125 Mod 100 = 25 px of

@@ -449,6 +449,45 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
         Return Mask
     End Function
 
+    ' *************************************************************************************************
+    ' Sharpens the colour channels with the unsharp mask kernel above; alpha passes through unchanged
+    ' *************************************************************************************************
+    Public Function SharpenWithUnsharpMask(ByVal Percent As Int32) As WELBERIABitmapClass
+        Try
+            Dim Mask(,) As Int32 = DefineUnsharpMask(Percent)
+            Dim Total As Int32 = 0
+            For Each m As Int32 In Mask
+                Total += m
+            Next
+            Dim w As Int32 = Width
+            Dim h As Int32 = Height
+            Dim Stride As Int32 = zBMPRowModulo(w, 32)
+            Dim Src() As Byte = GetBits(PixelFormat.Format32bppArgb)
+            Dim Dst(Src.Length - 1) As Byte
+            For y As Int32 = 0 To h - 1
+                For x As Int32 = 0 To w - 1
+                    Dim p As Int32 = y * Stride + x * 4
+                    For c As Int32 = 0 To 2
+                        Dim Sum As Int32 = 0
+                        For ky As Int32 = 0 To 4
+                            ' Rows and columns outside the image take the nearest edge pixel.
+                            Dim sy As Int32 = Math.Min(Math.Max(y + ky - 2, 0), h - 1)
+                            For kx As Int32 = 0 To 4
+                                Dim sx As Int32 = Math.Min(Math.Max(x + kx - 2, 0), w - 1)
+                                Sum += Mask(ky, kx) * Src(sy * Stride + sx * 4 + c)
+                            Next
+                        Next
+                        Dst(p + c) = ClampToByte((Sum + Total \ 2) \ Total)
+                    Next
+                    Dst(p + 3) = Src(p + 3)
+                Next
+            Next
+            Return New WELBERIABitmapClass(w, h, Stride, Dst, PixelFormat.Format32bppArgb)
+        Catch
+        End Try
+        Return Me
+    End Function
+
 #End Region
 
 #Region "Utilitarian classes for operations between two bitmaps or with constant colors"
@@ -574,6 +613,10 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
         'If not used in combination with stretch this will center the image on the
         '  target if stretch is not used.
         CENTRE = &H10
+        'The scaling field (KEEPASPECT and INTSCALE) that STRETCH reads, and its values
+        RENDERSCALING = KEEPASPECT Or INTSCALE
+        SCALEFORCEAR = &H0 'Neither bit: fill the destination whatever the aspect
+        SCALEBISECT = KEEPASPECT Or INTSCALE 'Both bits: whole steps, as INTSCALE
     End Enum
 
 #Region " BITMAPFILE DRIVER"

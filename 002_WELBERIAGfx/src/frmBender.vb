@@ -1,6 +1,4 @@
-Imports System.Drawing.Bitmap
 Imports System.Drawing.Imaging
-Imports WELBERIA.Gfx.telviVio.WELBERIABitmapClass
 
 Public Class frmBender
     ''' <summary>
