@@ -178,7 +178,7 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
                     offset += 1
                 Next x
             Next y
-            Return New WELBERIABitmapClass(w, h, PixelFormat.Format24bppRgb)
+            Return New WELBERIABitmapClass(w, h, RowModulo, Destination, PixelFormat.Format24bppRgb)
 
         Catch
         End Try

@@ -585,7 +585,7 @@ Partial Public Class WELBERIABitmapClass
           l_X += 1
 
           _b(l_X + 0) = CByte(Int((255 - lum) * temp + lum * _yellowNew + 0.5))
-          l_X += 1
+          l_X += 2 ' past red and the alpha byte, which is kept
         Next x
       Next y
       UnlockBits()

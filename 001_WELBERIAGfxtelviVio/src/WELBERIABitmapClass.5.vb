@@ -90,13 +90,15 @@ Partial Public Class WELBERIABitmapClass
         Dim C0 As New WELBERIABitmapClass(Width, Height, PixelFormat.Format24bppRgb)
         Dim A1 As New WELBERIABitmapClass(Width, Height, PixelFormat.Format24bppRgb)
         Dim Ret As Integer
-        ' Images without alpha get a plain white image in place of the split output.
+        ' Images without alpha keep their colours, with a plain white image as their alpha.
         If PixelFormat = PixelFormat.Format32bppArgb Then
             Ret = SplitColourAndAlpha(A1, C0)
         Else
             Ret = C0.Clr(Color.White)
+            A1.Dispose()
+            A1 = New WELBERIABitmapClass(Width, Height, zBMPRowModulo(Width, 24), GetBits(PixelFormat.Format24bppRgb), PixelFormat.Format24bppRgb)
         End If
-        ' The colour image goes to FullPathA and the alpha image to FullPathC. The two results
+        ' The colour image (A1) goes to FullPathC and the alpha image (C0) to FullPathA. The two results
         ' are ORed, so a non-zero return means at least one save returned non-zero, without
         ' saying which. Earlier return codes are discarded.
         Ret = C0.SavetoBMPFile(FullPathA) Or A1.SavetoBMPFile(FullPathC)

@@ -637,11 +637,11 @@ Partial Public Class WELBERIABitmapClass
                 For ii As Integer = 0 To Height - 1
                     PixIndex = ii * BitsPerPixel
                     RowTop = ii * RowMod
-                    For jj As Integer = 0 To BitsPerPixel - 1
+                    For jj As Integer = 0 To (Width + 7) \ 8 - 1
                         'unpack the byte value into 8 Pixel Bytes.
                         TempColor = PixBits(PixIndex)
                         Dim Bit As Integer = 128
-                        Do Until Bit = 0
+                        Do Until Bit = 0 OrElse RowTop = ii * RowMod + 3 * Width
                             ' Bits are read from the top bit down, so the leftmost pixel is bit 7.
                             ' A set bit selects palette entry 1, at offset 4.
                             ColorMapEntry = If((TempColor And Bit) = 0, 0, 4) 'uses colormap[0] : = Black if 0; uses colormap[1]:=White if = 1
@@ -663,7 +663,7 @@ Partial Public Class WELBERIABitmapClass
                 For ii As Integer = 0 To Height - 1
                     PixIndex = ii * BitsPerPixel
                     RowTop = ii * RowMod
-                    For jj As Integer = 0 To BitsPerPixel - 1
+                    For jj As Integer = 0 To (Width + 1) \ 2 - 1
                         ' First , get the byte value as reqd
                         TempColor = PixBits(PixIndex)
                         PixIndex += 1
@@ -677,6 +677,8 @@ Partial Public Class WELBERIABitmapClass
                         ColorMapEntry += 1
                         PixBits24(RowTop) = ColorMap(ColorMapEntry)
                         RowTop += 1
+                        ' With an odd width the last low nibble is padding.
+                        If RowTop = ii * RowMod + 3 * Width Then Exit For
                         ColorMapEntry = (TempColor And 15) * 4
                         PixBits24(RowTop) = ColorMap(ColorMapEntry)
                         RowTop += 1
@@ -693,7 +695,7 @@ Partial Public Class WELBERIABitmapClass
                 For ii As Integer = 0 To Height - 1
                     PixIndex = ii * BitsPerPixel
                     RowTop = ii * RowMod
-                    For jj As Integer = 0 To BitsPerPixel - 1
+                    For jj As Integer = 0 To Width - 1
                         ' Each index is multiplied by 4 to reach the start of its palette entry.
                         ColorMapEntry = PixBits(PixIndex) * 4
                         PixBits24(RowTop) = ColorMap(ColorMapEntry)
