@@ -617,6 +617,7 @@ Partial Public Class WELBERIABitmapClass
             Dim Src As Byte() = Me.GetBits(Me.PixelFormat)
             Dim SrcRM As Integer = Me.zBMPRowModulo(w, Me.BitsPerPixel(Me.PixelFormat))
             Dim TgtRM As Integer = Me.zBMPRowModulo(w * nX, Me.BitsPerPixel(Me.PixelFormat))
+            Dim RowBytes As Integer = w * Me.BitsPerPixel(Me.PixelFormat) \ 8 'a source row without its padding
 
             ' Built from raw bytes: first one band of h rows with each source row repeated nX
             ' times, then that band copied nY − 1 times below itself without overlap.
@@ -627,7 +628,7 @@ Partial Public Class WELBERIABitmapClass
             Dim c As Integer
             For r = 0 To h - 1
                 For c = 0 To nX - 1
-                    System.Array.Copy(Src, srcix, Tgt, tgtix + c * SrcRM, SrcRM)
+                    System.Array.Copy(Src, srcix, Tgt, tgtix + c * RowBytes, RowBytes)
                 Next c
                 srcix += SrcRM
                 tgtix += TgtRM
