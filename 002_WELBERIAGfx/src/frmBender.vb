@@ -494,6 +494,7 @@ Public Class frmBender
         ' A 256x256 source gives Floor(128 * 1.41421) + 256 - 1 = 181 + 255 = 436.
         nudBoxSize2.Value = Math.Floor(bmSrc.Width / 2 * Math.Sqrt(2)) + bmSrc.Height - bmSrc.Height / 256
         nudAngle.Value = 45
+        rdoCentreFit.Checked = True 'Mono's Select only focuses a radio button
         rdoCentreFit.Select()
     End Sub
 
@@ -526,12 +527,15 @@ Public Class frmBender
     End Sub
 
     Private Sub cmdSrcRot90L_Click(sender As Object, e As EventArgs) Handles cmdSrcRot90L.Click
-        ' Rotate270 turns the image 90 degrees to the left.
+        ' Rotate270 turns the image 90 degrees to the left. It turns a fresh copy, since Mono's GDI+
+        ' crashes turning a bitmap that has already been drawn.
+        bmSrc = bmSrc.Clone()
         bmSrc.BM.RotateFlip(RotateFlipType.Rotate270FlipNone)
         UpdatePBSrc()
     End Sub
 
     Private Sub cmdSrcRot90R_Click(sender As Object, e As EventArgs) Handles cmdSrcRot90R.Click
+        bmSrc = bmSrc.Clone()
         bmSrc.BM.RotateFlip(RotateFlipType.Rotate90FlipNone)
         UpdatePBSrc()
     End Sub

@@ -23,6 +23,11 @@ Friend Module FormDriver
         Return m.Invoke(f, args)
     End Function
 
+    'A user's click on a control, which Mono does not raise for a Checked set in code
+    Sub Click(c As Control)
+        GetType(Control).GetMethod("OnClick", Members).Invoke(c, New Object() {EventArgs.Empty})
+    End Sub
+
     Function Field(Of T)(f As frmBender, name As String) As T
         Return CType(GetType(frmBender).GetField(name, Members).GetValue(f), T)
     End Function
@@ -30,6 +35,17 @@ Friend Module FormDriver
     Sub SetField(f As frmBender, name As String, value As Object)
         GetType(frmBender).GetField(name, Members).SetValue(f, value)
     End Sub
+
+    'What pbSource_Click does with an image once it has been read from a file or the clipboard
+    Sub LoadSource(f As frmBender, bm As WELBERIABitmapClass)
+        SetField(f, "bmSrc", bm)
+        Run(f, "GetAndRenderBM")
+        Run(f, "SetGadgets")
+    End Sub
+
+    Function Result(f As frmBender) As WELBERIABitmapClass
+        Return Field(Of WELBERIABitmapClass)(f, "bmDst")
+    End Function
 
     'The 24-bit image shown in the destination box
     Function Shown(f As frmBender) As Bitmap

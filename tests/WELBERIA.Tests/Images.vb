@@ -57,6 +57,17 @@ Friend Module Images
         Return file
     End Function
 
+    'Alpha agrees everywhere and colour where opaque: Mono's GDI+ premultiplies an image once it
+    'has been drawn, which changes the colour kept under partial alpha
+    Sub AssertSamePixels(expected As WELBERIABitmapClass, actual As WELBERIABitmapClass)
+        Dim e As Byte() = expected.GetBits(PixelFormat.Format32bppArgb), a As Byte() = actual.GetBits(PixelFormat.Format32bppArgb)
+        Assert.Equal(e.Length, a.Length)
+        For i As Integer = 0 To e.Length - 1 Step 4
+            Assert.Equal(e(i + 3), a(i + 3))
+            If e(i + 3) = 255 Then Assert.Equal(BitConverter.ToInt32(e, i), BitConverter.ToInt32(a, i))
+        Next
+    End Sub
+
     'A palette of the given colours, 4 bytes each (B, G, R, 0)
     Function Palette(ParamArray colours() As Color) As Byte()
         Return colours.SelectMany(Function(c) New Byte() {c.B, c.G, c.R, 0}).ToArray()
