@@ -2,19 +2,10 @@ Imports System.Reflection
 
 Public Class BendTests
 
-    'Four quarters: rows 0-31 red (left) and orange (right), rows 32-63 blue and cyan
-    Private Shared Function Stripes() As WELBERIABitmapClass
-        Return Make(32, 64, Function(x, y) If(y < 32, If(x < 16, Color.Red, Color.Orange), If(x < 16, Color.Blue, Color.Cyan)))
-    End Function
-
     'The pixel at radius r and angle deg (from the x axis) around the bottom-left corner
     Private Shared Function OnArc(bm As WELBERIABitmapClass, r As Double, deg As Double) As Color
         Dim a As Double = deg * Math.PI / 180
         Return Px(bm, CInt(r * Math.Cos(a)), bm.Height - 1 - CInt(r * Math.Sin(a)))
-    End Function
-
-    Private Shared Function Bytes(bm As WELBERIABitmapClass) As Byte()
-        Return bm.GetBits(PixelFormat.Format32bppArgb)
     End Function
 
     <Fact>

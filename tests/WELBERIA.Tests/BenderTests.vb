@@ -4,15 +4,6 @@ Public Class BenderTests
 
     Private Shared ReadOnly Footprint As Integer = Color.FromArgb(255, 192, 255).ToArgb()
 
-    'Four quarters of red, orange, blue and cyan, 32 wide and 64 high
-    Private Shared Function Stripes() As WELBERIABitmapClass
-        Return Make(32, 64, Function(x, y) If(y < 32, If(x < 16, Color.Red, Color.Orange), If(x < 16, Color.Blue, Color.Cyan)))
-    End Function
-
-    Private Shared Function Bytes(bm As WELBERIABitmapClass) As Byte()
-        Return bm.GetBits(PixelFormat.Format32bppArgb)
-    End Function
-
     <Fact>
     Public Sub StartDrawsDefaultTextureInCurve90Mode()
         Using f As frmBender = OpenBender()

@@ -21,6 +21,15 @@ Friend Module Images
         Return Make(w, h, Function(x, y) c, format)
     End Function
 
+    'Four quarters: rows 0-31 red (left) and orange (right), rows 32-63 blue and cyan
+    Function Stripes() As WELBERIABitmapClass
+        Return Make(32, 64, Function(x, y) If(y < 32, If(x < 16, Color.Red, Color.Orange), If(x < 16, Color.Blue, Color.Cyan)))
+    End Function
+
+    Function Bytes(bm As WELBERIABitmapClass) As Byte()
+        Return bm.GetBits(PixelFormat.Format32bppArgb)
+    End Function
+
     Function Grey(v As Integer, Optional a As Integer = 255) As Color
         Return Color.FromArgb(a, v, v, v)
     End Function
