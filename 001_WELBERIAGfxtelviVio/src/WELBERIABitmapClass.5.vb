@@ -212,7 +212,7 @@ Partial Public Class WELBERIABitmapClass
     End Function
     Private Shared Function zBMOpcodeDivide(a As Byte, b As Byte) As Byte
         If b = 0 Then Return 0
-        Return CByte(255 * a \ b)
+        Return CByte(Math.Min(255, 255 * a \ b))
     End Function
 
     ''' <summary>

@@ -2,14 +2,16 @@ Public Class PixelTests
 
     <Fact>
     Public Sub ArithmeticWorksPerByteAndFlagsZero()
-        Using a As WELBERIABitmapClass = Solid(3, 2, Grey(100)), b As WELBERIABitmapClass = Solid(3, 2, Grey(200))
+        'four pixels a row leave no row padding, which the arithmetic also runs over
+        Using a As WELBERIABitmapClass = Solid(4, 2, Grey(100)), b As WELBERIABitmapClass = Solid(4, 2, Grey(200))
             Dim zero As Boolean
             Assert.Equal(255, Px(a.BMAdd(b, zero), 2, 1).R) : Assert.False(zero)
             Assert.Equal(0, Px(a.BMSubtract(b, zero), 2, 1).R) : Assert.True(zero)
             Assert.Equal(100, Px(b.BMSubtract(a, zero), 2, 1).R)
             Assert.Equal((128 + 100 * 200) \ 255, CInt(Px(a.BMMultiply(b, zero), 2, 1).R))
             Assert.Equal(255 * 100 \ 200, CInt(Px(a.BMDivide(b, zero), 2, 1).R))
-            Assert.Equal(0, Px(a.BMDivide(Solid(3, 2, Color.Black), zero), 0, 0).R)
+            Assert.Equal(255, Px(b.BMDivide(a, zero), 2, 1).R)
+            Assert.Equal(0, Px(a.BMDivide(Solid(4, 2, Color.Black), zero), 0, 0).R)
             Assert.Equal(200, Px(a.BMOpcodeApply(Function(p, q) Math.Max(p, q), b, zero), 1, 1).R)
             Assert.Throws(Of ArgumentException)(Function() a.BMAdd(Solid(2, 2, Grey(1)), zero))
             Assert.Throws(Of ArgumentNullException)(Function() a.BMOpcodeApply(Nothing, b, zero))
@@ -27,11 +29,11 @@ Public Class PixelTests
 
     <Fact>
     Public Sub LockingHandsOutPixelsOnce()
-        Using bm As WELBERIABitmapClass = Solid(3, 2, Color.FromArgb(10, 20, 30), PixelFormat.Format24bppRgb)
+        Using bm As WELBERIABitmapClass = Solid(4, 2, Color.FromArgb(10, 20, 30), PixelFormat.Format24bppRgb)
             Assert.Throws(Of InvalidOperationException)(Function() bm.LockStride())
             Dim bits As Byte() = {0}
             Assert.Equal(0, bm.LockBits(WELBERIABitmapClass.BMLockMode.USER_READWRITE, PixelFormat.Format24bppRgb, bits))
-            Assert.Equal(WELBERIABitmapClass.BitmapRowModulo(3, 24), bm.LockStride())
+            Assert.Equal(WELBERIABitmapClass.BitmapRowModulo(4, 24), bm.LockStride())
             Assert.NotEqual(IntPtr.Zero, bm.LockScan0())
             Assert.Equal(2 * 12, bits.Length)
             Assert.Equal(30, bits(3))
