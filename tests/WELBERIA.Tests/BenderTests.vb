@@ -1,5 +1,3 @@
-Imports System.IO
-
 Public Class BenderTests
 
     Private Shared ReadOnly Footprint As Integer = Color.FromArgb(255, 192, 255).ToArgb()

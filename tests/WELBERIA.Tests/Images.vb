@@ -69,7 +69,7 @@ Friend Module Images
     'Alpha agrees everywhere and colour where opaque: Mono's GDI+ premultiplies an image once it
     'has been drawn, which changes the colour kept under partial alpha
     Sub AssertSamePixels(expected As WELBERIABitmapClass, actual As WELBERIABitmapClass)
-        Dim e As Byte() = expected.GetBits(PixelFormat.Format32bppArgb), a As Byte() = actual.GetBits(PixelFormat.Format32bppArgb)
+        Dim e As Byte() = Bytes(expected), a As Byte() = Bytes(actual)
         Assert.Equal(e.Length, a.Length)
         For i As Integer = 0 To e.Length - 1 Step 4
             Assert.Equal(e(i + 3), a(i + 3))
