@@ -88,8 +88,7 @@ Public Class BenderTests
     <Fact>
     Public Sub ModuloChoiceAndBackfillReachTheBend()
         Using f As frmBender = OpenBender()
-            LoadSource(f, Stripes())
-            Dim src As WELBERIABitmapClass = Field(Of WELBERIABitmapClass)(f, "bmSrc")
+            Dim src As WELBERIABitmapClass = LoadSource(f, Stripes())
             f.nudBoxSize.Value = 128
             f.rdoManual.Checked = True
             f.nudModulo.Value = 3
@@ -141,7 +140,7 @@ Public Class BenderTests
     <Fact>
     Public Sub DiagonalMapsAlongBoxWithOrWithoutFractionalAngle()
         Using f As frmBender = OpenBender()
-            LoadSource(f, Stripes())
+            Dim src As WELBERIABitmapClass = LoadSource(f, Stripes())
             Run(f, "gbDiagonal_Click")
             f.nudWidth2.Value = 128 : f.nudHeight2.Value = 128
             Run(f, "cmdGo_Click")
@@ -150,7 +149,6 @@ Public Class BenderTests
             Run(f, "cmdGo_Click")
             Assert.Equal(New Size(128, 128), plain.BM.Size)
             Assert.Equal(New Size(128, 128), Result(f).BM.Size)
-            Dim src As WELBERIABitmapClass = Field(Of WELBERIABitmapClass)(f, "bmSrc")
             AssertSamePixels(src.DiagonaltoBox(128, 128), plain)
             Assert.NotEqual(Bytes(plain), Bytes(Result(f)))
         End Using
@@ -159,8 +157,7 @@ Public Class BenderTests
     <Fact>
     Public Sub BATProjectsWithPickedRotationOrInverts()
         Using f As frmBender = OpenBender()
-            LoadSource(f, Stripes())
-            Dim src As WELBERIABitmapClass = Field(Of WELBERIABitmapClass)(f, "bmSrc")
+            Dim src As WELBERIABitmapClass = LoadSource(f, Stripes())
             Run(f, "gbBAT_Click")
             Assert.True(f.rbRotationS.Checked AndAlso f.rbZoom5.Checked)
             f.rbRotationN.Checked = True
@@ -184,8 +181,7 @@ Public Class BenderTests
     <Fact>
     Public Sub PostSharpenSharpensResult()
         Using f As frmBender = OpenBender()
-            LoadSource(f, Stripes())
-            Dim src As WELBERIABitmapClass = Field(Of WELBERIABitmapClass)(f, "bmSrc")
+            Dim src As WELBERIABitmapClass = LoadSource(f, Stripes())
             f.nudBoxSize.Value = 128
             Assert.False(f.nudSharpenpc.Enabled)
             Click(f.cbPostSharpen)

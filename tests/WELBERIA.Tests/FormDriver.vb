@@ -37,11 +37,12 @@ Friend Module FormDriver
     End Sub
 
     'What pbSource_Click does with an image once it has been read from a file or the clipboard
-    Sub LoadSource(f As frmBender, bm As WELBERIABitmapClass)
+    Function LoadSource(f As frmBender, bm As WELBERIABitmapClass) As WELBERIABitmapClass
         SetField(f, "bmSrc", bm)
         Run(f, "GetAndRenderBM")
         Run(f, "SetGadgets")
-    End Sub
+        Return bm
+    End Function
 
     Function Result(f As frmBender) As WELBERIABitmapClass
         Return Field(Of WELBERIABitmapClass)(f, "bmDst")
