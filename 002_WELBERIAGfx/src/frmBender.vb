@@ -106,8 +106,9 @@ Public Class frmBender
             Dim clip As MyServices.ClipboardProxy = My.Computer.Clipboard
             If (clip.ContainsImage) Then
                 Dim img As Image = clip.GetImage()
-                bmSrc = New telviVio.WELBERIABitmapClass(img)
-                If (bmSrc.BM IsNot Nothing) Then
+                Dim bmNew As New telviVio.WELBERIABitmapClass(img)
+                If (bmNew.BM IsNot Nothing) Then
+                    bmSrc = bmNew
                     GetAndRenderBM()
                     ' A new source changes its width and height, so the size boxes must be
                     ' re-ranged after it is shown.
@@ -141,12 +142,13 @@ Public Class frmBender
 
                         '** here we preserve the filename but not the current directory as a bases for the next file to save
                         '   when the next save occurs the filename will not be used - just the directory it was from '
-                        zFilename = Mid(.FileName, InStrRev(.FileName, "\") + 1)
+                        zFilename = Mid(.FileName, InStrRev(.FileName, IO.Path.DirectorySeparatorChar) + 1)
 
-                        bmSrc = telviVio.WELBERIABitmapClass.FromFile(.FileName)
-                        If (bmSrc.BM IsNot Nothing) Then
+                        Dim bmNew As telviVio.WELBERIABitmapClass = telviVio.WELBERIABitmapClass.FromFile(.FileName)
+                        If (bmNew.BM IsNot Nothing) Then
+                            bmSrc = bmNew
                             GetAndRenderBM()
-                            zLoadDir = Mid(.FileName, 1, InStrRev(.FileName, "\") - 1)
+                            zLoadDir = Mid(.FileName, 1, InStrRev(.FileName, IO.Path.DirectorySeparatorChar) - 1)
                             ' Until the user saves somewhere, saves default to the first load
                             ' directory.
                             If zSaveDir.Length = 0 Then zSaveDir = zLoadDir
@@ -200,7 +202,7 @@ Public Class frmBender
                         Case "BMP" : bmDst.SavetoBMPFile(.FileName)
                         Case "PNG" : bmDst.SavetoFile(.FileName, ImageFormat.Png)
                     End Select
-                    zSaveDir = Mid(.FileName, 1, InStrRev(.FileName, "\") - 1)
+                    zSaveDir = Mid(.FileName, 1, InStrRev(.FileName, IO.Path.DirectorySeparatorChar) - 1)
                 End If
             End If
         End With
