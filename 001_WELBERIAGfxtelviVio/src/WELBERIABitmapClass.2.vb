@@ -729,14 +729,13 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
         Return CByte((c1 * a + c2 * (255 - a) + 128) \ 255)
     End Function
     ''' <summary>
-    ''' This is a bilinear sample at normalized s,t in 0..1. The channel count is inferred from the
-    ''' buffer: a width of 5 with 16-byte rows gives 16\5 = 3 channels. With three channels, ret(3)
-    ''' is set to 255.
+    ''' This is a bilinear sample at normalized s,t in 0..1. Every caller hands in a 24bpp buffer,
+    ''' so there are 3 channels. With three channels, ret(3) is set to 255.
     ''' </summary>
     Private Shared Function SampleST(ByVal src() As Byte, ByVal w As Int32, ByVal h As Int32, ByVal s As Double, ByVal t As Double) As Byte()
         Dim ret(3) As Byte
         Dim RowModulo As Int32 = src.Length \ h
-        Dim NumChannels As Int32 = RowModulo \ w
+        Dim NumChannels As Int32 = BytesPerPixel(PixelFormat.Format24bppRgb)
         ' Example: s=0.5 and w=11 give x=5.0, so x1=5 with a fraction of 0 and the right neighbour
         ' gets no weight.
         Dim x As Double = s * (w - 1)

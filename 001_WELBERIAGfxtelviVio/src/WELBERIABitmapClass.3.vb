@@ -622,7 +622,7 @@ Partial Public Class WELBERIABitmapClass
     If LockBits(0, 0, _w, _h, ImageLockMode.WriteOnly Or ImageLockMode.UserInputBuffer, PixelFormat, data) = 0 Then
 
       Dim stride As Integer = LockStride()
-      Dim bytesPerPixel As Integer = stride \ Width
+      Dim bytesPerPixel As Integer = WELBERIABitmapClass.BytesPerPixel(PixelFormat)
 
       For y = 0 To _h - 1 Step 4      '' jump four lines at a time
 
@@ -735,7 +735,7 @@ Partial Public Class WELBERIABitmapClass
       Dim _in() As Byte = GetBits(PixelFormat)
 
       Dim _modIn As Integer = zBMPRowModulo(xx, BitsPerPixel(PixelFormat))
-      Dim _bytesPerPixel As Integer = _modIn \ xx
+      Dim _bytesPerPixel As Integer = BytesPerPixel(PixelFormat)
 
       Dim _canv(_modIn * yy - 1) As Byte
 
@@ -784,7 +784,7 @@ Partial Public Class WELBERIABitmapClass
       Dim _modIn As Integer = zBMPRowModulo(xx, BitsPerPixel(PixelFormat))
       Dim _canv(UBound(_in)) As Byte
 
-      Dim _byppix As Integer = _modIn \ Width
+      Dim _byppix As Integer = BytesPerPixel(PixelFormat)
 
       Dim x, y, z As Integer
 

@@ -171,7 +171,7 @@ Partial Public Class WELBERIABitmapClass
         rh = Me.Height
         bpix = Me.GetBits(Me.PixelFormat)
         crmap = zBMPRowModulo(rw, Me.BPP)
-        bypp = crmap \ rw
+        bypp = BytesPerPixel(Me.PixelFormat)
 
         Using sw As New StreamWriter(CSVFilePath)
             For row = 0 To rh - 1
@@ -440,7 +440,7 @@ Partial Public Class WELBERIABitmapClass
                     yd += (hd - hsc) \ 2
                 End If
                 wd = wsc : hd = hsc
-            ElseIf zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTRE)) Then
+            ElseIf zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTRE)) AndAlso Not zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.TILE)) Then
                 xd += (wd - ws) \ 2
                 yd += (hd - hs) \ 2
                 wd = ws : hd = hs
@@ -731,7 +731,7 @@ Partial Public Class WELBERIABitmapClass
                     ' larger than TexSize runs into the gutter and the next cell. Running past
                     ' the bottom throws and returns −3.
                     For r = 0 To tileBm.Height - 1
-                        Array.Copy(b, r * zRM, tmp, (scmin + r) * stride + srmin * 3, zRM)
+                        Array.Copy(b, r * zRM, tmp, (scmin + r) * stride + srmin * 3, tileBm.Width * 3)
                     Next
                     b = Nothing
                     ' Cells step by TexSize + Gutter and wrap once x reaches Width; Width

@@ -240,9 +240,9 @@ Partial Public Class WELBERIABitmapClass
                 Ri = Rx * Rstr
                 X0i = Rx * Astr
                 X2i = X0i
-                ' The loop covers the whole padded row, so padding bytes also go through
-                ' Opcode and count toward ResBMIsZero.
-                For X0x = 0 To Rstr - 1
+                ' The loop covers each row's pixel bytes but not its padding, so ResBMIsZero
+                ' tells whether the result's pixels are all zero.
+                For X0x = 0 To W0 * 3 - 1
                     Ar(Ri) = Opcode(A0(X0i), A2(X2i))
                     If ResBMIsZero AndAlso Ar(Ri) <> 0 Then ResBMIsZero = False
                     X0i += 1
@@ -395,7 +395,7 @@ Partial Public Class WELBERIABitmapClass
                         dst(C0i) = AddClamp(grass(C0i), b)
                         C0i += 1
                     Else
-                        ggg = RGBtoLuma(b, g, r)
+                        ggg = CInt(RGBtoLuma(CSng(b), CSng(g), CSng(r)))
                         dst(C0i) = AddClamp(grass(C0i), ggg)
                         C0i += 1
                         dst(C0i) = AddClamp(grass(C0i), ggg)
@@ -436,7 +436,7 @@ Partial Public Class WELBERIABitmapClass
                         dst(C0i) = AddClamp(paving(C0i), r)
                         C0i += 1
                     Else
-                        ggg = RGBtoLuma(r, g, b)
+                        ggg = CInt(RGBtoLuma(CSng(r), CSng(g), CSng(b)))
                         dst(C0i) = AddClamp(paving(C0i), ggg)
                         C0i += 1
                         dst(C0i) = AddClamp(paving(C0i), ggg)

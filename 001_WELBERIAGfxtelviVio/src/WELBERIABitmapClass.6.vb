@@ -359,19 +359,19 @@ Partial Public Class WELBERIABitmapClass
 #Region "Image Scaling"
 
     ''' <summary>
-    ''' Returns Me itself on an exact size match. If larger in both dimensions, it crops the
-    ''' top-left corner. Otherwise it tiles enough copies to cover the template, so 100x80
-    ''' against 250x200 tiles 3x3 to 300x240.
+    ''' Returns Me itself on an exact size match. If at least as large in both dimensions, it
+    ''' crops the top-left corner. Otherwise it tiles enough copies to cover the template, so
+    ''' 100x80 against 250x200 tiles 3x3 to 300x240.
     ''' </summary>
     Public Function MatchtoSize(ByVal Template As WELBERIABitmapClass) As WELBERIABitmapClass
         If Template Is Nothing Then Throw New ArgumentNullException("Template")
         If Me.Height = Template.Height And Me.Width = Template.Width Then Return Me
-        If Me.Height > Template.Height And Me.Width > Template.Width Then Return Me.CopyClip(0, 0, Template.Width, Template.Height)
+        If Me.Height >= Template.Height And Me.Width >= Template.Width Then Return Me.CopyClip(0, 0, Template.Width, Template.Height)
         Dim TilesX As Integer = Math.Ceiling(Template.Width / Me.Width)
         Dim TilesY As Integer = Math.Ceiling(Template.Height / Me.Height)
         Dim Result As WELBERIABitmapClass = Nothing
         TileNxNy(Result, TilesX, TilesY)
-        ' The recursive call crops the tiled result when it exceeds the template in both
+        ' The recursive call crops the tiled result, which covers the template in both
         ' dimensions.
         Return Result.MatchtoSize(Template)
     End Function
@@ -396,9 +396,8 @@ Partial Public Class WELBERIABitmapClass
                 ' New arrays start zeroed, so the padding rows and columns are zero bytes.
                 Dim destbits(0 To newhi * destmodulo - 1) As Byte
                 For cv As Integer = 0 To Me.Height - 1
-                    ' Copies the source stride per row, since the destination stride is at
-                    ' least as long because newwid >= Width.
-                    Array.Copy(srcbits, cv * SrcModulo, destbits, cv * destmodulo, SrcModulo)
+                    ' Copies the row's pixel bytes only, so the new columns stay zero.
+                    Array.Copy(srcbits, cv * SrcModulo, destbits, cv * destmodulo, (Me.Width * Me.BPP + 7) \ 8)
                 Next
                 NewBM = New WELBERIABitmapClass(newwid, newhi, destmodulo, destbits, Me.PixelFormat)
             Catch

@@ -682,7 +682,7 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
         ' window coefficients sum to 1, matching that value as t nears 0.
         If t = 0 Then Return 1
         If t < 0 Then t = -t
-        Dim z As Double = t / 3
+        Dim z As Double = Math.PI * t / 3
 
         'Nyquist frequency much higher than you would get from bicubic or other cheap filter
         Return sinc(t) * (0.42323 + 0.49755 * Math.Cos(z) + 0.07922 * Math.Cos(z * 2))

@@ -38,7 +38,7 @@ Public Class BlendTests
             Assert.Equal(Named(underBlue).ToArgb(), Px(blend, 0, 0).ToArgb())
             Assert.Equal(Named(underGreen).ToArgb(), Px(blend, 1, 0).ToArgb())
             'textures of another size are sampled over the whole image
-            Dim sampled As WELBERIABitmapClass = c0.AlphaBlend3(mode, d0, Solid(5, 3, Color.Lime), Solid(7, 7, Color.Blue))
+            Dim sampled As WELBERIABitmapClass = c0.AlphaBlend3(mode, d0, Solid(3, 3, Color.Lime), Solid(3, 3, Color.Blue))
             Assert.Equal(Px(blend, 0, 1), Px(sampled, 0, 1))
             Assert.Equal(Px(blend, 1, 1), Px(sampled, 1, 1))
         End Using
@@ -84,9 +84,12 @@ Public Class BlendTests
             'a given reference colour replaces the mean
             Dim given As WELBERIABitmapClass = texture.VaryUsingC0D0(c, d, 2, Grey(50), False)
             Assert.Equal(Grey(180).ToArgb(), Px(given, 1, 0).ToArgb())
+            'a darker shading darkens the luma too
+            Assert.Equal(Grey(20).ToArgb(), Px(texture.VaryUsingC0D0(c, d, 2, Grey(150), False), 0, 0).ToArgb())
             'grass is marked by blue and green
             Dim grassMask As WELBERIABitmapClass = Make(3, 1, Function(x, y) If(x < 2, Color.Cyan, Color.Lime))
             Assert.Equal(Grey(140).ToArgb(), Px(texture.VaryUsingC0D0(c, grassMask, 1, Color.Transparent, True), 1, 0).ToArgb())
+            Assert.Equal(Grey(20).ToArgb(), Px(texture.VaryUsingC0D0(c, grassMask, 1, Grey(150), False), 0, 0).ToArgb())
             Assert.Throws(Of ArgumentException)(Function() texture.VaryUsingC0D0(c, Solid(1, 1, Color.Lime), 2, Color.Transparent, True))
         End Using
     End Sub

@@ -17,6 +17,10 @@ Public Class ColourTests
         Using src As WELBERIABitmapClass = Solid(3, 2, Color.FromArgb(90, 10, 20, 30))
             Assert.Equal(Color.FromArgb(90, 245, 235, 225), Px(src.ColorCorrect(invert), 2, 1))
             Assert.Same(src, src.ColorCorrect(New Byte(10) {}))
+        End Using
+        'three bytes a pixel also where a 24-bit row is padded
+        Using src As WELBERIABitmapClass = Make(3, 2, Function(x, y) Color.FromArgb(10 * x, 20 * y, 30), PixelFormat.Format24bppRgb)
+            Assert.Equal(Color.FromArgb(235, 235, 225).ToArgb(), Px(src.ColorCorrect(invert), 2, 1).ToArgb())
             Assert.Throws(Of ArgumentNullException)(Function() src.ColorCorrect(Nothing))
         End Using
     End Sub
@@ -139,6 +143,11 @@ Public Class ColourTests
             Assert.Equal(6, lines.Length)
             Assert.Equal("0,5,200", lines(0))
             Assert.Equal("255,255,255", lines(5))
+        End Using
+        Using bm As WELBERIABitmapClass = Make(3, 2, Function(x, y) Color.FromArgb(x, y, 7), PixelFormat.Format24bppRgb)
+            Dim csv As String = TempFile(".csv")
+            bm.DumpPixels(csv)
+            Assert.Equal("1,0,7", File.ReadAllLines(csv)(1))
         End Using
     End Sub
 

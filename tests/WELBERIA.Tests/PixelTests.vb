@@ -2,7 +2,6 @@ Public Class PixelTests
 
     <Fact>
     Public Sub ArithmeticWorksPerByteAndFlagsZero()
-        'four pixels a row leave no row padding, which the arithmetic also runs over
         Using a As WELBERIABitmapClass = Solid(4, 2, Grey(100)), b As WELBERIABitmapClass = Solid(4, 2, Grey(200))
             Dim zero As Boolean
             Assert.Equal(255, Px(a.BMAdd(b, zero), 2, 1).R) : Assert.False(zero)
@@ -14,6 +13,15 @@ Public Class PixelTests
             Assert.Equal(0, Px(a.BMDivide(Solid(4, 2, Color.Black), zero), 0, 0).R)
             Assert.Equal(200, Px(a.BMOpcodeApply(Function(p, q) Math.Max(p, q), b, zero), 1, 1).R)
             Assert.Throws(Of ArgumentException)(Function() a.BMAdd(Solid(2, 2, Grey(1)), zero))
+            'the opcode sees each pixel byte once and no row padding
+            Dim calls As Integer = 0
+            Using black As WELBERIABitmapClass = Solid(3, 7, Color.Black, PixelFormat.Format24bppRgb)
+                black.BMOpcodeApply(Function(p, q)
+                                        calls += 1
+                                        Return p
+                                    End Function, black, zero)
+            End Using
+            Assert.Equal(3 * 3 * 7, calls) : Assert.True(zero)
             Assert.Throws(Of ArgumentNullException)(Function() a.BMOpcodeApply(Nothing, b, zero))
         End Using
     End Sub

@@ -77,6 +77,19 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub TileWithCentreCoversTargetWithOneCopyInTheMiddle()
+        Using src As WELBERIABitmapClass = Make(4, 3, Function(x, y) Color.FromArgb(60 * x, 100 * y, 9))
+            Using target As New WELBERIABitmapClass(10, 7, PixelFormat.Format24bppRgb)
+                Assert.Equal(0, src.RenderToBitmapPreClear(target, Paper, WELBERIABitmapClass.IMG_RENDEROPTIONS.TILE Or WELBERIABitmapClass.IMG_RENDEROPTIONS.CENTRE))
+                'the middle copy starts at (3, 2), so the grid reaches the corners
+                For Each p As Point In {New Point(0, 0), New Point(3, 2), New Point(6, 4), New Point(9, 6)}
+                    Assert.Equal(Px(src, (p.X + 1) Mod 4, (p.Y + 1) Mod 3).ToArgb(), Px(target, p.X, p.Y).ToArgb())
+                Next
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ClipPicksPartOfSourceAndNullsAreRefused()
         Using src As WELBERIABitmapClass = Make(4, 2, Function(x, y) If(x < 2, Color.Red, Color.Blue))
             Using target As WELBERIABitmapClass = Solid(4, 2, Color.White, PixelFormat.Format24bppRgb)

@@ -9,10 +9,10 @@ Public Class ResampleTests
     <InlineData(WELBERIABitmapClass.SamplingFilter.MITCHELL, 3)>
     <InlineData(WELBERIABitmapClass.SamplingFilter.LANCZOS2, 3)>
     <InlineData(WELBERIABitmapClass.SamplingFilter.LANCZOS3, 3)>
-    <InlineData(WELBERIABitmapClass.SamplingFilter.BHWSinc3, 12)>
+    <InlineData(WELBERIABitmapClass.SamplingFilter.BHWSinc3, 3)>
     <InlineData(WELBERIABitmapClass.SamplingFilter.CUSTOM, 3)>
     Public Sub EveryFilterEnlargesFlatColourInsideABorder(filter As WELBERIABitmapClass.SamplingFilter, percent As Integer)
-        'weights sum to one within a few percent; BHWSinc3's to about 1.1
+        'weights sum to one within a few percent
         Using src As WELBERIABitmapClass = Solid(8, 6, Color.FromArgb(100, 150, 50))
             Dim t As WELBERIABitmapClass = Nothing
             Assert.Equal(0, src.ResampleResize(t, 13, 11, filter, 1, 2))

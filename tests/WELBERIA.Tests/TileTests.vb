@@ -40,6 +40,11 @@ Public Class TileTests
             Assert.Equal(-3, atlas.TileFlatArray({Solid(9, 9, Color.Red)}, 3, 1))
             Assert.Throws(Of ArgumentNullException)(Function() atlas.TileFlatArray(Nothing, 3, 1))
         End Using
+        'a tile's row padding is not copied, so a tile may end the row
+        Using row As New WELBERIABitmapClass(20, 5, PixelFormat.Format24bppRgb)
+            Assert.Equal(0, row.TileFlatArray(Enumerable.Repeat(Solid(5, 5, Color.Red), 4), 5, 0))
+            Assert.Equal(Color.Red.ToArgb(), Px(row, 19, 4).ToArgb())
+        End Using
     End Sub
 
     <Fact>
@@ -78,6 +83,7 @@ Public Class TileTests
             Dim grown As WELBERIABitmapClass = src.MatchtoSize(Solid(5, 3, Color.Red))
             Assert.Equal(New Size(5, 3), grown.BM.Size)
             Assert.Equal(Px(src, 1, 0).ToArgb(), Px(grown, 4, 2).ToArgb())
+            Assert.Equal(New Size(7, 2), src.MatchtoSize(Solid(7, 2, Color.Red)).BM.Size)
             'a clip without size runs to the edges
             Dim clip As WELBERIABitmapClass = src.CopyClip(1, 1, 0, 0)
             Assert.Equal(New Size(2, 1), clip.BM.Size)
@@ -93,6 +99,9 @@ Public Class TileTests
             Assert.Equal(Px(src, 2, 1).ToArgb(), Px(padded, 2, 1).ToArgb())
             Assert.Equal(Color.Black.ToArgb(), Px(padded, 3, 3).ToArgb())
             Assert.Same(padded, padded.MakeBMModulo4())
+            'the new columns stay black where the source rows carry padding (GDI+ keeps it at 8 bits)
+            Dim indexed As New WELBERIABitmapClass(5, 3, 8, Enumerable.Repeat(CByte(99), 24).ToArray(), PixelFormat.Format8bppIndexed)
+            Assert.Equal(Color.Black.ToArgb(), Px(indexed.MakeBMModulo4(), 5, 1).ToArgb())
         End Using
     End Sub
 
