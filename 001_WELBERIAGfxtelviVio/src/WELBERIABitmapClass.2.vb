@@ -105,15 +105,13 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
 
         Dim bmp As Bitmap = Nothing
         Try
-            ' Pinning keeps the garbage collector from moving the array while GDI+ is handed its
-            ' address.
-            Dim PinHandle As GCHandle = GCHandle.Alloc(Pixels, GCHandleType.Pinned)
-            Dim Scan0 As IntPtr = PinHandle.AddrOfPinnedObject()
-            ' Pixels.Length \ h is exactly the row size used to compute PixelBytes, since the
-            ' array holds that many whole rows.
-            bmp = New Bitmap(w, h, Pixels.Length \ h, PixelFormat.Format32bppArgb, Scan0)
-            Scan0 = IntPtr.Zero
-            If PinHandle.IsAllocated Then PinHandle.Free()
+            ' The pixels are copied into the Bitmap's own memory, so it does not depend on the
+            ' array once this function returns. Pixels.Length \ h is exactly the row size used
+            ' to compute PixelBytes, and at 32 bits it equals the GDI+ stride.
+            bmp = New Bitmap(w, h, PixelFormat.Format32bppArgb)
+            Dim BMD As BitmapData = bmp.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
+            Marshal.Copy(Pixels, 0, BMD.Scan0, Pixels.Length)
+            bmp.UnlockBits(BMD)
             If bmp IsNot Nothing Then
                 ' Rotate180FlipX is a vertical flip. It puts the first stored row of a bottom-up
                 ' file at the bottom.

@@ -650,11 +650,12 @@ Partial Public Class WELBERIABitmapClass
 
           partitions = GetUniformPartition(NColorsPerDXTBlock, _rand)
 
-          For r As Integer = 0 To 3
+          ' A block at the right or bottom edge is cut to the rows and pixels the image has.
+          For r As Integer = 0 To Math.Min(3, _h - 1 - y)
 
             x = yy + r * stride
 
-            For g As Integer = 0 To 3
+            For g As Integer = 0 To Math.Min(3, _w - 1 - xx \ bytesPerPixel)
 
               '' assign the palette color to the address
               data(x) = startColor(b, 0)

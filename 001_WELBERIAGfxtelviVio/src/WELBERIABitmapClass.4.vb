@@ -245,13 +245,13 @@ Partial Public Class WELBERIABitmapClass
     ' and  float s, v in [  0,  1 ]
 
     Public Shared Function HSVtoRGB(ByVal h As Single, ByVal s As Single, ByVal v As Single) As RGB
-        ' A NaN hue, as RGBtoHSV returns for greys, yields grey at level v. Zero saturation
-        ' with any real hue yields white whatever v is.
+        ' Zero saturation yields grey at level v, whether the hue is NaN, as RGBtoHSV returns
+        ' for greys, or a real number.
         If s = 0.0F Then 'achromatic (grey)
             If Single.IsNaN(h) Then
                 Return New RGB(CInt(255.0F * v), CInt(255.0F * v), CInt(255.0F * v))
             Else
-                Return New RGB(255.0F, 255.0F, 255.0F)
+                Return New RGB(CInt(255.0F * v), CInt(255.0F * v), CInt(255.0F * v))
             End If
         End If
         Dim sector, p, q, t As Single
@@ -453,7 +453,8 @@ Partial Public Class WELBERIABitmapClass
                 Gfx.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
                 Gfx.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.Half
                 If zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.TILE)) Then
-                    '   tiling
+                    '   tiling, clipped to the destination rectangle until Restore
+                    .SetClip(New Rectangle(xd, yd, wd, hd), Drawing2D.CombineMode.Intersect)
                     '     compute the offset (rxi, ryi) of the tile grid relative to the destination rectangle
                     If zFSet(CInt(RenderOptions), CInt(IMG_RENDEROPTIONS.CENTRE)) Then
                         If ws <= wd Then
@@ -490,9 +491,8 @@ Partial Public Class WELBERIABitmapClass
                         '   partial cells along the top edge
                         If ryi <> 0 Then
                             If rxi = 0 Then
-                                ' Loops run up to and including xd + wd and the clip is not
-                                ' changed, so the last cells can extend past the destination
-                                ' rectangle.
+                                ' Loops run up to and including xd + wd; the clip set above
+                                ' cuts the last cells at the destination rectangle.
                                 For xi = xd To xd + wd Step ws
                                     .DrawImage(zBM, New RectangleF(xi, yd, ws, hs - ryi), New RectangleF(0, ryi, ws, hs - ryi), GraphicsUnit.Pixel)
                                 Next xi
@@ -734,20 +734,23 @@ Partial Public Class WELBERIABitmapClass
                         Array.Copy(b, r * zRM, tmp, (scmin + r) * stride + srmin * 3, tileBm.Width * 3)
                     Next
                     b = Nothing
-                    ' Cells step by TexSize + Gutter and wrap once x reaches Width; Width
-                    ' 1034, TexSize 256, Gutter 2 puts four tiles per row at x = 2, 260, 518,
-                    ' 776.
+                    ' Cells step by TexSize + Gutter and wrap where a cell would cross Width;
+                    ' Width 1034, TexSize 256, Gutter 2 puts four tiles per row at x = 2,
+                    ' 260, 518, 776.
                     srmin += (TexSize + Gutter)
-                    If srmin >= Width Then
+                    If srmin + TexSize > Width Then
                         srmin = Gutter
                         scmin += (TexSize + Gutter)
                     End If
                 Next
                 Me.UnlockBits()
+            Else
+                Return -3
             End If
             tmp = Nothing
             Return 0
         Catch
+            Me.UnlockBits()
             Return -3
         End Try
 
@@ -784,7 +787,7 @@ Partial Public Class WELBERIABitmapClass
                     ' and −3 is returned.
                     While Layout(ix) = 0
                         srmin += TexSize
-                        If srmin >= Width Then
+                        If srmin + TexSize > Width Then
                             srmin = 0
                             scmin += TexSize
                         End If
@@ -798,17 +801,20 @@ Partial Public Class WELBERIABitmapClass
                     b = Nothing
                     ' No gutter here: cells step by exactly TexSize at 4 bytes per pixel.
                     srmin += TexSize
-                    If srmin >= Width Then
+                    If srmin + TexSize > Width Then
                         srmin = 0
                         scmin += TexSize
                     End If
                     ix += 1
                 Next
                 Me.UnlockBits()
+            Else
+                Return -3
             End If
             tmp = Nothing
             Return 0
         Catch
+            Me.UnlockBits()
             Return -3
         End Try
     End Function 'TileBATArray

@@ -30,11 +30,12 @@ Partial Public Class WELBERIABitmapClass
                 For cx As Integer = 0 To DayTiles.Count - 1
                     Do
                         ' A zero in Layout leaves one TexSize cell empty and moves to the next
-                        ' cell, filling left to right and wrapping at Width. An index past the
-                        ' end of Layout throws, which is caught below and gives -1.
+                        ' cell, filling left to right and wrapping where a cell would cross
+                        ' Width. An index past the end of Layout throws, which is caught below
+                        ' and gives -1.
                         If Layout(LX) = 0 Then
                             DstX += TexSize
-                            If DstX >= Width Then DstX = 0 : DstY += TexSize
+                            If DstX + TexSize > Width Then DstX = 0 : DstY += TexSize
                             LX += 1
                             Continue Do
                         End If
@@ -71,14 +72,17 @@ Partial Public Class WELBERIABitmapClass
                     sadb = Nothing
                     nadb = Nothing
                     DstX += TexSize
-                    If DstX >= Width Then DstX = 0 : DstY += TexSize
+                    If DstX + TexSize > Width Then DstX = 0 : DstY += TexSize
                     LX += 1
                 Next
                 UnlockBits()
+            Else
+                Return -1
             End If
             IPX = Nothing
             Return 0
         Catch
+            UnlockBits()
         End Try
         Return -1
     End Function
@@ -127,9 +131,11 @@ Partial Public Class WELBERIABitmapClass
             Case PixelFormat.Format24bppRgb : Return BMPSavetoFile(Me, FullPath, ReqFormat)
             Case PixelFormat.Format32bppArgb : Return BMPSavetoFile(Me, FullPath, ReqFormat)
             ' Other formats go back through the single-argument overload, which saves with
-            ' this bitmap's own PixelFormat.
+            ' this bitmap's own PixelFormat. Where that has no BMP writer either, the pixels
+            ' are saved at 32 bits when the format carries alpha and at 24 bits otherwise.
             Case Else
-                Return SavetoBMPFile(FullPath)
+                If ReqFormat <> PixelFormat Then Return SavetoBMPFile(FullPath)
+                Return BMPSavetoFile(Me, FullPath, If(Image.IsAlphaPixelFormat(PixelFormat), PixelFormat.Format32bppArgb, PixelFormat.Format24bppRgb))
         End Select
     End Function
     'Save as winbitmap version for cases when bitmap is supplied as raw bytes
@@ -224,7 +230,7 @@ Partial Public Class WELBERIABitmapClass
         If Opcode Is Nothing Then Throw New ArgumentNullException(NameOf(Opcode))
         Dim W0 As Integer = Width
         Dim H0 As Integer = Height
-        If W0 <> BM2.Width Or H0 <> BM2.Height Then Throw New ArgumentException(NameOf(BM2), "Size mismatch")
+        If W0 <> BM2.Width Or H0 <> BM2.Height Then Throw New ArgumentException("Size mismatch", NameOf(BM2))
         Try
             Dim A0 As Byte() = Me.GetBits(PixelFormat.Format24bppRgb)
             Dim A2 As Byte() = BM2.GetBits(PixelFormat.Format24bppRgb)

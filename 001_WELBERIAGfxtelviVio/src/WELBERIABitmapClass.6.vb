@@ -256,7 +256,7 @@ Partial Public Class WELBERIABitmapClass
             ' with ScaleM 3 and ScaleD 4 gives 303.
             NewWid = NewWid * FwdBATParms(Zoom).ScaleM \ FwdBATParms(Zoom).ScaleD
             NewHi = NewHi * FwdBATParms(Zoom).ScaleM \ FwdBATParms(Zoom).ScaleD
-            Dim resize As New WELBERIABitmapClass(NewWid, NewHi, NewBM.PixelFormat)
+            Dim resize As WELBERIABitmapClass = Nothing
             If NewBM.BicubicBCResize(resize, NewWid, NewHi) = 0 Then
                 NewBM.Dispose()
                 Return resize
@@ -287,8 +287,8 @@ Partial Public Class WELBERIABitmapClass
             Dim swid As Integer = CInt(CDbl(Me.Width) * InvBATParms(Zoom).ScaleD / InvBATParms(Zoom).ScaleM)
             Dim shi As Integer = CInt(CDbl(Me.Height) * InvBATParms(Zoom).ScaleD / InvBATParms(Zoom).ScaleM)
             Dim resize As WELBERIABitmapClass = Nothing
-            If SourceBM.BicubicBCResize(resize, swid, shi) <> 0 Then Return Nothing
-            SourceBM = resize : resize = Nothing
+            If SourceBM.BicubicBCResize(resize, swid, shi) <> 0 Then SourceBM.Dispose() : Return Nothing
+            SourceBM.Dispose() : SourceBM = resize : resize = Nothing
         End If
         'find new image size, shrink all the way
         Dim twid As Double = SourceBM.Width : Dim thi As Double = SourceBM.Height
@@ -326,6 +326,7 @@ Partial Public Class WELBERIABitmapClass
                 NewBM.UnlockBits()
             End If
             DestBits = Nothing
+            SourceBM.Dispose()
             Select Case Rotation
                 Case 0 'mirror X+Y
                     NewBM.BM.RotateFlip(RotateFlipType.Rotate180FlipNone)

@@ -149,7 +149,7 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
     <Security.Permissions.PermissionSet(Security.Permissions.SecurityAction.Demand, Name:="FullTrust")> _
     Public Sub New(ByVal Width As Int32, Height As Int32, ByVal Stride As Int32, ByVal PixBits() As Byte, ByVal PixelFormat As Imaging.PixelFormat)
         If PixBits Is Nothing Then Throw New ArgumentNullException("PixBits")
-        Dim BMD As Imaging.BitmapData
+        Dim BMD As Imaging.BitmapData = Nothing
         Try
 
             zBM = New Bitmap(Width, Height, PixelFormat)
@@ -160,14 +160,17 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
                 ' are not repacked.
                 Runtime.InteropServices.Marshal.Copy(PixBits, 0, BMD.Scan0, Height * Stride)
                 zBM.UnlockBits(BMD)
-                zRefCount += 1 'read: live instance count
             End If
         Catch
+            ' A failed copy leaves the new bitmap unlocked and blank.
+            If BMD IsNot Nothing Then zBM.UnlockBits(BMD)
             MsgBox("New WELBERIABitmap failed Pixbits.length = " & PixBits.Length.ToString & _
                 ", CopySize = " & (Height * Stride).ToString)
 
         End Try
 
+        ' The instance is counted even when the copy failed, matching the decrement in Dispose.
+        zRefCount += 1 'read: live instance count
         zDiskFormat = Imaging.PixelFormat.Undefined
 
     End Sub

@@ -187,7 +187,7 @@ Public Class frmBender
             If zFilename.Length > 0 Then
                 ' The save name is the loaded file's name without its extension. For example,
                 ' "rail.png" suggests "rail_Bent".
-                .FileName = Mid(zFilename, 1, InStrRev(zFilename, ".") - 1) & "_Bent"
+                .FileName = IO.Path.GetFileNameWithoutExtension(zFilename) & "_Bent"
             End If
 
             If InStr(1, .Filter, ".bmp") = 0 Then
@@ -197,10 +197,11 @@ Public Class frmBender
             If .ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 If Len(.FileName) Then
                     ' The format follows the typed extension: BMP goes through SavetoBMPFile and
-                    ' PNG through SavetoFile.
+                    ' PNG through SavetoFile; any other is not saved.
                     Select Case UCase(Mid(.FileName, InStrRev(.FileName, ".") + 1))
                         Case "BMP" : bmDst.SavetoBMPFile(.FileName)
                         Case "PNG" : bmDst.SavetoFile(.FileName, ImageFormat.Png)
+                        Case Else : MsgBox("Not saved: give the name a .bmp or .png extension") : Exit Sub
                     End Select
                     zSaveDir = Mid(.FileName, 1, InStrRev(.FileName, IO.Path.DirectorySeparatorChar) - 1)
                 End If
@@ -241,7 +242,9 @@ Public Class frmBender
             Dim g As Graphics = Graphics.FromImage(bm2.BM)
             ' This pale magenta fill covers exactly the result's footprint, so its extent shows on
             ' the white preview.
-            g.FillRectangle(New System.Drawing.Pen(Color.FromArgb(255, 255, 192, 255)).Brush, New Rectangle(0, 0, bmDst.Width, bmDst.Height))
+            Using footprint As New SolidBrush(Color.FromArgb(255, 255, 192, 255))
+                g.FillRectangle(footprint, New Rectangle(0, 0, bmDst.Width, bmDst.Height))
+            End Using
             g.Dispose()
 
             bmDst.RenderToBitmap(bm2)
@@ -254,6 +257,7 @@ Public Class frmBender
             ' Only the colour part goes to the clipboard. Saving through pbDest_Click writes
             ' bmDst, alpha included.
             bmDst.SplitColourAndAlpha(bmc, bmcAlpha)
+            bmcAlpha.Dispose()
             ' The clipboard is emptied before the new image is put on it.
             System.Windows.Forms.Clipboard.Clear()
             My.Computer.Clipboard.SetImage(bmc.BM)
@@ -494,7 +498,9 @@ Public Class frmBender
 
     Private Sub cmdHalfTurn_Click(sender As Object, e As EventArgs) Handles cmdHalfTurn.Click
         ' A 256x256 source gives Floor(128 * 1.41421) + 256 - 1 = 181 + 255 = 436.
-        nudBoxSize2.Value = Math.Floor(bmSrc.Width / 2 * Math.Sqrt(2)) + bmSrc.Height - bmSrc.Height / 256
+        ' A source much wider than tall gives less than the box's minimum, its longest side, so
+        ' the box takes that minimum.
+        nudBoxSize2.Value = Math.Max(nudBoxSize2.Minimum, Math.Floor(bmSrc.Width / 2 * Math.Sqrt(2)) + bmSrc.Height - bmSrc.Height / 256)
         nudAngle.Value = 45
         rdoCentreFit.Checked = True 'Mono's Select only focuses a radio button
         rdoCentreFit.Select()
@@ -503,11 +509,12 @@ Public Class frmBender
     Private Sub cbBATInvert_CheckedChanged(sender As Object, e As EventArgs) Handles cbBATInvert.CheckedChanged
         If cbBATInvert.Checked Then
             ' With invert on, only rbZoom5 can still be picked, in line with the tooltip's Z5
-            ' note.
+            ' note, so it is picked here.
             rbZoom1.Enabled = False
             rbZoom2.Enabled = False
             rbZoom3.Enabled = False
             rbZoom4.Enabled = False
+            rbZoom5.Checked = True : zBATZoom = 4
         Else
             rbZoom1.Enabled = True
             rbZoom2.Enabled = True
@@ -534,16 +541,18 @@ Public Class frmBender
         bmSrc = bmSrc.Clone()
         bmSrc.BM.RotateFlip(RotateFlipType.Rotate270FlipNone)
         UpdatePBSrc()
+        SetGadgets() 'width and height have swapped
     End Sub
 
     Private Sub cmdSrcRot90R_Click(sender As Object, e As EventArgs) Handles cmdSrcRot90R.Click
         bmSrc = bmSrc.Clone()
         bmSrc.BM.RotateFlip(RotateFlipType.Rotate90FlipNone)
         UpdatePBSrc()
+        SetGadgets()
     End Sub
 
     Private Sub UpdatePBSrc()
-        bmSrc.RenderToImage(bm1.BM)
+        bmSrc.RenderToBitmapPreClear(bm1, Color.White)
         pbSource.Refresh()
     End Sub
 

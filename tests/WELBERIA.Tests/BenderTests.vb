@@ -121,6 +121,10 @@ Public Class BenderTests
             AssertSamePixels(src.RBend(436, 45, -1, 2), Result(f))
             f.rdoInnerFit.Checked = True
             Assert.Equal(1, CInt(Run(f, "FittingMode")))
+            'a wide source gives less than the box's minimum, its longest side
+            LoadSource(f, Solid(256, 64, Color.Red))
+            Run(f, "cmdHalfTurn_Click")
+            Assert.Equal(256D, f.nudBoxSize2.Value)
         End Using
     End Sub
 

@@ -107,6 +107,14 @@ Public Class ColourTests
                 Next
             End Using
         Next
+        'blocks at the right and bottom edges are cut to the image
+        Using bm As WELBERIABitmapClass = Solid(5, 5, Color.Black, PixelFormat.Format24bppRgb)
+            bm.RandomDXTColorFill(1)
+            Assert.Equal(Px(bm, 0, 0), Px(bm, 0, 3))
+            Assert.NotEqual(Px(bm, 0, 0), Px(bm, 4, 0))
+            Assert.NotEqual(Px(bm, 0, 0), Px(bm, 0, 4))
+            Assert.NotNull(bm.GetBits(PixelFormat.Format24bppRgb))
+        End Using
     End Sub
 
     <Fact>
@@ -124,6 +132,7 @@ Public Class ColourTests
         Dim g As WELBERIABitmapClass.HSV = WELBERIABitmapClass.RGBtoHSV(100, 100, 100)
         Assert.True(Single.IsNaN(g.H))
         Assert.Equal(100.0F, WELBERIABitmapClass.HSVtoRGB(g.H, g.S, g.V).G)
+        Assert.Equal(102.0F, WELBERIABitmapClass.HSVtoRGB(90, 0, 0.4F).R)
         For c As Integer = 0 To 255
             Assert.Equal(CByte(c), WELBERIABitmapClass.ToG2(WELBERIABitmapClass.ToG1(CByte(c))))
         Next

@@ -55,6 +55,11 @@ Public Class FileTests
         Dim rows As Byte()() = {New Byte() {10, 20, 30, 40, 50, 60, 70, 80}, New Byte() {1, 2, 3, 4, 5, 6, 7, 255}}
         Using bm As WELBERIABitmapClass = WELBERIABitmapClass.FromFile(WriteBmp(2, 2, 32, rows, bottomUp:=bottomUp))
             Assert.Equal(PixelFormat.Format32bppArgb, bm.PixelFormat)
+            'the pixels stay once the reader's array has been collected
+            For i As Integer = 1 To 20
+                Dim garbage(100000) As Byte
+                GC.Collect()
+            Next
             Assert.Equal(Color.FromArgb(40, 30, 20, 10), Px(bm, 0, 0))
             Assert.Equal(Color.FromArgb(255, 7, 6, 5), Px(bm, 1, 1))
         End Using
@@ -71,6 +76,14 @@ Public Class FileTests
                     Assert.Equal(Color.FromArgb(alpha, 200, 55, 14), Px(back, 4, 2))
                 End Using
             Next
+        End Using
+        'a format with no BMP writer of its own is saved at 24 bits
+        Using src As WELBERIABitmapClass = Make(3, 2, Function(x, y) Color.FromArgb(60 * x, 90, 100 * y), PixelFormat.Format32bppRgb)
+            Dim file As String = TempFile(".bmp")
+            Assert.Equal(0, src.SavetoBMPFile(file))
+            Using back As WELBERIABitmapClass = WELBERIABitmapClass.FromFile(file)
+                Assert.Equal(Color.FromArgb(120, 90, 100).ToArgb(), Px(back, 2, 1).ToArgb())
+            End Using
         End Using
     End Sub
 

@@ -77,6 +77,18 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub TileStaysInsideItsDestinationRectangle()
+        Using src As WELBERIABitmapClass = Solid(4, 3, Color.Red), target As WELBERIABitmapClass = Solid(10, 10, Color.White, PixelFormat.Format24bppRgb)
+            Using g As Graphics = target.Graphics()
+                Assert.Equal(0, src.Render(g, 1, 1, 5, 5, 0, 0, 4, 3, WELBERIABitmapClass.IMG_RENDEROPTIONS.TILE))
+            End Using
+            Assert.Equal(Color.Red.ToArgb(), Px(target, 5, 5).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), Px(target, 7, 2).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), Px(target, 2, 7).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TileWithCentreCoversTargetWithOneCopyInTheMiddle()
         Using src As WELBERIABitmapClass = Make(4, 3, Function(x, y) Color.FromArgb(60 * x, 100 * y, 9))
             Using target As New WELBERIABitmapClass(10, 7, PixelFormat.Format24bppRgb)

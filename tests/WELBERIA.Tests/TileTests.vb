@@ -45,6 +45,13 @@ Public Class TileTests
             Assert.Equal(0, row.TileFlatArray(Enumerable.Repeat(Solid(5, 5, Color.Red), 4), 5, 0))
             Assert.Equal(Color.Red.ToArgb(), Px(row, 19, 4).ToArgb())
         End Using
+        'a cell that would cross the right edge starts the next row
+        Using atlas As New WELBERIABitmapClass(6, 9, PixelFormat.Format24bppRgb)
+            Assert.Equal(0, atlas.TileFlatArray({Solid(3, 3, Color.Red), Solid(3, 3, Color.Blue)}, 3, 1))
+            Assert.Equal(Color.Blue.ToArgb(), Px(atlas, 1, 5).ToArgb())
+            Assert.Equal(Color.Black.ToArgb(), Px(atlas, 5, 1).ToArgb())
+            Assert.Equal(Color.Black.ToArgb(), Px(atlas, 0, 2).ToArgb())
+        End Using
     End Sub
 
     <Fact>
@@ -56,6 +63,11 @@ Public Class TileTests
             Assert.Equal(0, Px(atlas, 2, 0).A)
             Assert.Equal(Color.FromArgb(128, 0, 0, 255), Px(atlas, 0, 2))
             Assert.Equal(-3, atlas.TileBATArray(tiles, 2, {0}))
+        End Using
+        Using atlas As New WELBERIABitmapClass(5, 4, PixelFormat.Format32bppArgb)
+            Assert.Equal(0, atlas.TileBATArray({Solid(2, 2, Color.Red), Solid(2, 2, Color.Lime), Solid(2, 2, Color.Blue)}, 2, {1, 1, 1}))
+            Assert.Equal(Color.Blue.ToArgb(), Px(atlas, 1, 3).ToArgb())
+            Assert.Equal(0, Px(atlas, 4, 1).A)
         End Using
     End Sub
 
@@ -70,6 +82,13 @@ Public Class TileTests
             Assert.Equal(Color.FromArgb(200, 50, 30, 150), Px(atlas, 2, 1))
             Assert.Equal(Color.FromArgb(200, 1, 2, 3), Px(atlas, 3, 1))
             Assert.Equal(-1, atlas.TileBATArrayNightRender(days, New List(Of WELBERIABitmapClass), 2, {1}))
+            'the failed render leaves the atlas unlocked
+            Assert.Equal(32, Bytes(atlas).Length)
+        End Using
+        Using atlas As New WELBERIABitmapClass(3, 4, PixelFormat.Format32bppArgb)
+            Dim days As New List(Of WELBERIABitmapClass) From {Solid(2, 2, Color.Red), Solid(2, 2, Color.Blue)}
+            Assert.Equal(0, atlas.TileBATArrayNightRender(days, days, 2, {1, 1}))
+            Assert.Equal(Color.Blue.ToArgb(), Px(atlas, 1, 3).ToArgb())
         End Using
     End Sub
 
