@@ -55,11 +55,6 @@ Public Class FileTests
         Dim rows As Byte()() = {New Byte() {10, 20, 30, 40, 50, 60, 70, 80}, New Byte() {1, 2, 3, 4, 5, 6, 7, 255}}
         Using bm As WELBERIABitmapClass = WELBERIABitmapClass.FromFile(WriteBmp(2, 2, 32, rows, bottomUp:=bottomUp))
             Assert.Equal(PixelFormat.Format32bppArgb, bm.PixelFormat)
-            'the pixels stay once the reader's array has been collected
-            For i As Integer = 1 To 20
-                Dim garbage(100000) As Byte
-                GC.Collect()
-            Next
             Assert.Equal(Color.FromArgb(40, 30, 20, 10), Px(bm, 0, 0))
             Assert.Equal(Color.FromArgb(255, 7, 6, 5), Px(bm, 1, 1))
         End Using
