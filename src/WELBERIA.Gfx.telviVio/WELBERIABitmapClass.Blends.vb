@@ -70,7 +70,7 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
                 BitCount = InfoHeader.biBitCount
                 ' Only BI_RGB (compression 0) at 32 bits is accepted, so files that carry channel
                 ' masks are rejected.
-                If Not (InfoHeader.biBitCount = 32 And InfoHeader.biCompression = 0) Then
+                If Not (InfoHeader.biBitCount = 32 And InfoHeader.biCompression = BI_RGB) Then
                     Return Nothing
                 End If
 

@@ -223,7 +223,7 @@ Partial Public Class WELBERIABitmapClass
         Dim S As Single = MaxC
         Dim V As Single = MaxC
         If MaxC > 0.0F Then S = Delta / MaxC
-        H = Single.NaN
+        H = HSV_UNDEFINED
         ' Black also lands here: S keeps MaxC = 0, so the hue is NaN.
         If S > 0.0F Then ' else color is achromatic, hue = NaN
             If r = MaxC Then
@@ -297,7 +297,7 @@ Partial Public Class WELBERIABitmapClass
 
     Public Shared Function ToG1(ByVal c As Byte) As Single
         ' Gamma to Linear
-        Return Gamma22toGamma1(CInt(c))
+        Return Gamma22toGamma1(c)
     End Function 'ToG1
 
 #End Region
@@ -310,7 +310,7 @@ Partial Public Class WELBERIABitmapClass
         ' The cubic gives exactly 255 at f = 1 and is only a starting guess; f = 0.5 gives
         ' Fix(54.25) = 54. Small negative products truncate to 0. A NaN f passes both tests
         ' and CInt throws.
-        If f < 0.0F Then Return CByte(0) Else If f > 0.99914 Then Return CByte(&HFF) Else i = CInt(Fix(f * (-1.0F + f * (182.0F + f * 74.0F))))
+        If f < 0.0F Then Return 0 Else If f > 0.99914 Then Return &HFF Else i = CInt(Fix(f * (-1.0F + f * (182.0F + f * 74.0F))))
 
 
         ' The search only moves upward, so the guess must not exceed the answer. The result is

@@ -723,9 +723,9 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
     ''' </summary>
     Private Shared Function ClampToByte(ByVal v As Int32) As Byte
         If v <= 0 Then
-            Return CByte(0)
+            Return 0
         ElseIf v >= 255 Then
-            Return CByte(255)
+            Return 255
         Else
             Return CByte(v)
         End If

@@ -152,24 +152,23 @@ Partial Public Class WELBERIABitmapClass
     Private Function BMPSavetoFile(ByVal RVTBM As WELBERIABitmapClass, ByVal Path As String, ByVal ReqFormat As PixelFormat) As Integer
         Dim retval As Integer = -1
         Try
-            Dim ABM As WELBERIABitmapClass = RVTBM
             'Try the .BMP Format itsef
             If ReqFormat = PixelFormat.Format32bppArgb Then
-                Return BMPWriteFile(Path, ABM.Width, ABM.Height, ABM.GetBits(ReqFormat), ReqFormat, _
-                                    ABM.BM.HorizontalResolution, ABM.BM.VerticalResolution)
+                Return BMPWriteFile(Path, RVTBM.Width, RVTBM.Height, RVTBM.GetBits(ReqFormat), ReqFormat, _
+                                    RVTBM.BM.HorizontalResolution, RVTBM.BM.VerticalResolution)
             End If
 
             'otherwise
             'Only the 32bit File Save option is lossles 
             'For 24bit saves, we Begin with 24bits of Detail and then reduce
             Dim PixBits As Byte()
-            PixBits = ABM.GetBits(PixelFormat.Format24bppRgb)
+            PixBits = RVTBM.GetBits(PixelFormat.Format24bppRgb)
             retval = 0
             'retval will indicate success if user has specified format for the ReqFormat bitmap save
             If Not (ReqFormat = PixelFormat.Format24bppRgb) Then retval = _
-                            PackfromRGB24toGreyIndexed(ABM.Width, ABM.Height, PixBits, ReqFormat)
-            If retval = 0 Then retval = BMPWriteFile(Path, ABM.Width, ABM.Height, PixBits, ReqFormat, _
-                    ABM.BM.HorizontalResolution, ABM.BM.VerticalResolution)
+                            PackfromRGB24toGreyIndexed(RVTBM.Width, RVTBM.Height, PixBits, ReqFormat)
+            If retval = 0 Then retval = BMPWriteFile(Path, RVTBM.Width, RVTBM.Height, PixBits, ReqFormat, _
+                    RVTBM.BM.HorizontalResolution, RVTBM.BM.VerticalResolution)
             Return retval
         Catch ex As Exception
             ' Callers see EndOfStreamException whatever the cause; only the message text is
@@ -228,7 +227,7 @@ Partial Public Class WELBERIABitmapClass
             .biHeight = 0 - Height
             .biPlanes = 1
             .biBitCount = CShort(zBitsPP)
-            .biCompression = 0
+            .biCompression = BI_RGB
             .biSizeImage = RowMod * Height
             ' For example, 96 DPI gives 3780 pixels per meter.
             .biXPelsPerMeter = CInt(DPIx * 39.3701) ' in Inches_to_Meters
@@ -370,7 +369,7 @@ Partial Public Class WELBERIABitmapClass
                 bmih.biClrImportant = reader.ReadInt32
                 If bmih.biSize = 40 Then
                     'We now have a .BMP Image we can read from a  BINARYREADER format
-                    If IsOneOf(bmih.biBitCount, 24, 8, 32, 4, 1) AndAlso bmih.biCompression = 0 AndAlso _
+                    If IsOneOf(bmih.biBitCount, 24, 8, 32, 4, 1) AndAlso bmih.biCompression = BI_RGB AndAlso _
                             bmih.biWidth > 0 AndAlso bmih.biWidth <= (Integer.MaxValue - 31) \ 32 AndAlso _
                             bmih.biHeight <> 0 AndAlso bmih.biHeight <> Integer.MinValue Then
                         ' We do not support RLE4, RLE 8 bmp file compression as yet!
@@ -385,7 +384,7 @@ Partial Public Class WELBERIABitmapClass
                             Dim CmapAvail As Long = reader.BaseStream.Length - reader.BaseStream.Position
                             If CmapCount < 0 Then CmapCount = 0
                             If CmapCount > CmapAvail Then CmapCount = CmapAvail
-                            TempColormap = CType(reader.ReadBytes(CInt(CmapCount)), Byte())
+                            TempColormap = reader.ReadBytes(CInt(CmapCount))
                             Array.Copy(TempColormap, Colormap, Min(TempColormap.Length, Colormap.Length))
                         End If
                         RowMod = zBMPRowModulo(bmih.biWidth, bmih.biBitCount)
@@ -393,7 +392,7 @@ Partial Public Class WELBERIABitmapClass
                         Dim Image24Bytes As Long = CLng(Abs(bmih.biHeight)) * CLng(zBMPRowModulo(bmih.biWidth, 24))
                         If RowMod > 0 AndAlso ImageBytes <= reader.BaseStream.Length - reader.BaseStream.Position AndAlso _
                                 Image24Bytes <= Integer.MaxValue Then
-                            PixBits = CType(reader.ReadBytes(CInt(ImageBytes)), Byte())
+                            PixBits = reader.ReadBytes(CInt(ImageBytes))
 
                             ' --> we are now all ready to call the Bit Unpacking routine
                             If PixBits.Length <> 0 AndAlso PixBits.Length = ImageBytes Then Retval = 0
@@ -401,7 +400,7 @@ Partial Public Class WELBERIABitmapClass
                     End If
                 End If
             Finally
-                If reader IsNot Nothing Then DirectCast(reader, IDisposable).Dispose()
+                If reader IsNot Nothing Then reader.Dispose()
             End Try
             FS.Dispose()
         Catch

@@ -6,8 +6,8 @@ Partial Class frmBender
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
-            If bm1 IsNot Nothing Then bm1.Dispose()
-            If bm2 IsNot Nothing Then bm2.Dispose()
+            If bmSrcView IsNot Nothing Then bmSrcView.Dispose()
+            If bmDstView IsNot Nothing Then bmDstView.Dispose()
             If bmSrc IsNot Nothing Then bmSrc.Dispose()
             If bmDst IsNot Nothing Then bmDst.Dispose()
             If disposing AndAlso components IsNot Nothing Then

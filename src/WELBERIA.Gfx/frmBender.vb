@@ -14,8 +14,8 @@ Public Class frmBender
     Dim zLoadDir As String = ""
     Dim zSaveDir As String = ""
     Dim zFilename As String = ""
-    Dim bm1 As telviVio.WELBERIABitmapClass = Nothing
-    Dim bm2 As telviVio.WELBERIABitmapClass = Nothing
+    Dim bmSrcView As telviVio.WELBERIABitmapClass = Nothing
+    Dim bmDstView As telviVio.WELBERIABitmapClass = Nothing
     Dim bmSrc As telviVio.WELBERIABitmapClass = Nothing
     Dim bmDst As telviVio.WELBERIABitmapClass = Nothing
     Dim Mode As Modes = Modes.Curve90
@@ -29,10 +29,10 @@ Public Class frmBender
     Dim zBatRot As Integer = 2
 
     ''' <summary>
-    ''' The bitmaps are detached from the picture boxes here because Dispose frees bm1 and bm2
-    ''' afterwards, and a box must not paint a freed bitmap.
+    ''' The bitmaps are detached from the picture boxes here because Dispose frees bmSrcView and
+    ''' bmDstView afterwards, and a box must not paint a freed bitmap.
     ''' </summary>
-    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub FrmBender_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         pbSource.BackgroundImage = Nothing
         pbDest.BackgroundImage = Nothing
     End Sub
@@ -41,13 +41,13 @@ Public Class frmBender
         bmSrc = New telviVio.WELBERIABitmapClass(pbSource.InitialImage)  '*** working with a copy of the InitialImage allows us to trash bmSrc with impunity'
         ' 256x256 fills the 258x258 pbSource less its border, matching the 256 limit given in its
         ' tooltip.
-        bm1 = New telviVio.WELBERIABitmapClass(256, 256, PixelFormat.Format24bppRgb)
-        bmSrc.RenderToImage(bm1.BM)
-        pbSource.BackgroundImage = bm1.BM
+        bmSrcView = New telviVio.WELBERIABitmapClass(256, 256, PixelFormat.Format24bppRgb)
+        bmSrc.RenderToImage(bmSrcView.BM)
+        pbSource.BackgroundImage = bmSrcView.BM
         ' 4 * 224 by 640 is 896x640, which fills the 898x642 pbDest less its one-pixel border.
-        bm2 = New telviVio.WELBERIABitmapClass(4 * 224, 640, PixelFormat.Format24bppRgb)
-        bm2.Clr(Color.White)
-        pbDest.BackgroundImage = bm2.BM
+        bmDstView = New telviVio.WELBERIABitmapClass(4 * 224, 640, PixelFormat.Format24bppRgb)
+        bmDstView.Clr(Color.White)
+        pbDest.BackgroundImage = bmDstView.BM
         SetModes()
         SetGadgets()
         Text = String.Format("Bender v{0} {1}", Application.ProductVersion, Text)
@@ -119,7 +119,6 @@ Public Class frmBender
             Else
                 MsgBox("No Image in clipboard")
             End If
-            clip = Nothing
         Else
             With dlgOpenFile
                 .Title = "Select Image File To Load"
@@ -169,8 +168,8 @@ Public Class frmBender
     Private Sub GetAndRenderBM()
         ' Clearing to white first stops a smaller new source from leaving parts of the previous
         ' one in the 256 box.
-        bmSrc.RenderToBitmapPreClear(bm1, Color.White)
-        pbSource.BackgroundImage = bm1.BM
+        bmSrc.RenderToBitmapPreClear(bmSrcView, Color.White)
+        pbSource.BackgroundImage = bmSrcView.BM
         pbSource.Refresh()
     End Sub
 
@@ -214,7 +213,7 @@ Public Class frmBender
 
         ' The whole canvas is cleared on every run, so a smaller result does not sit over the
         ' remains of a larger one.
-        bm2.Clr() '*** white background ***'
+        bmDstView.Clr() '*** white background ***'
         Select Case Mode
             Case Modes.Curve90 : bmDst = bmSrc.R90Bend(nudBoxSize.Value, FittingModulo, chkBackFill.Checked)
             Case Modes.CurveVar : bmDst = bmSrc.RBend(nudBoxSize2.Value, nudAngle.Value, FittingModulo, FittingMode, chkBackFill.Checked)
@@ -239,7 +238,7 @@ Public Class frmBender
         End If
 
         If Not bmDst Is Nothing Then
-            Dim g As Graphics = Graphics.FromImage(bm2.BM)
+            Dim g As Graphics = Graphics.FromImage(bmDstView.BM)
             ' This pale magenta fill covers exactly the result's footprint, so its extent shows on
             ' the white preview.
             Using footprint As New SolidBrush(Color.FromArgb(255, 255, 192, 255))
@@ -247,8 +246,8 @@ Public Class frmBender
             End Using
             g.Dispose()
 
-            bmDst.RenderToBitmap(bm2)
-            pbDest.BackgroundImage = bm2.BM
+            bmDst.RenderToBitmap(bmDstView)
+            pbDest.BackgroundImage = bmDstView.BM
             pbDest.Refresh()
 
             '** copy bmDst to clipboard (without Alpha) '
@@ -524,7 +523,7 @@ Public Class frmBender
     End Sub
 
     Private Sub cmdSrcFlipH_Click(sender As Object, e As EventArgs) Handles cmdSrcFlipH.Click
-        ' RotateFlip changes bmSrc in place, so the picture box only needs bm1 redrawn from it.
+        ' RotateFlip changes bmSrc in place, so the picture box only needs bmSrcView redrawn from it.
         bmSrc.BM.RotateFlip(RotateFlipType.RotateNoneFlipX)
         UpdatePBSrc()
     End Sub
@@ -552,7 +551,7 @@ Public Class frmBender
     End Sub
 
     Private Sub UpdatePBSrc()
-        bmSrc.RenderToBitmapPreClear(bm1, Color.White)
+        bmSrc.RenderToBitmapPreClear(bmSrcView, Color.White)
         pbSource.Refresh()
     End Sub
 
