@@ -61,13 +61,13 @@ Partial Class frmBender
         Me.Label7 = New System.Windows.Forms.Label()
         Me.gbBAT = New System.Windows.Forms.GroupBox()
         Me.cbBATInvert = New System.Windows.Forms.CheckBox()
-        Me.gbBAT2 = New System.Windows.Forms.GroupBox()
+        Me.gbBATZoom = New System.Windows.Forms.GroupBox()
         Me.rbZoom1 = New System.Windows.Forms.RadioButton()
         Me.rbZoom5 = New System.Windows.Forms.RadioButton()
         Me.rbZoom2 = New System.Windows.Forms.RadioButton()
         Me.rbZoom4 = New System.Windows.Forms.RadioButton()
         Me.rbZoom3 = New System.Windows.Forms.RadioButton()
-        Me.gbBAT1 = New System.Windows.Forms.GroupBox()
+        Me.gbBATRotation = New System.Windows.Forms.GroupBox()
         Me.rbRotationW = New System.Windows.Forms.RadioButton()
         Me.rbRotationS = New System.Windows.Forms.RadioButton()
         Me.rbRotationE = New System.Windows.Forms.RadioButton()
@@ -98,8 +98,8 @@ Partial Class frmBender
         CType(Me.nudBoxSize2, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.gbCurve.SuspendLayout()
         Me.gbBAT.SuspendLayout()
-        Me.gbBAT2.SuspendLayout()
-        Me.gbBAT1.SuspendLayout()
+        Me.gbBATZoom.SuspendLayout()
+        Me.gbBATRotation.SuspendLayout()
         Me.gbDiagonal.SuspendLayout()
         CType(Me.nudHeight2, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.nudWidth2, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -455,8 +455,8 @@ Partial Class frmBender
         'gbBAT
         '
         Me.gbBAT.Controls.Add(Me.cbBATInvert)
-        Me.gbBAT.Controls.Add(Me.gbBAT2)
-        Me.gbBAT.Controls.Add(Me.gbBAT1)
+        Me.gbBAT.Controls.Add(Me.gbBATZoom)
+        Me.gbBAT.Controls.Add(Me.gbBATRotation)
         Me.gbBAT.ForeColor = System.Drawing.SystemColors.ControlText
         Me.gbBAT.Location = New System.Drawing.Point(10, 598)
         Me.gbBAT.Name = "gbBAT"
@@ -479,20 +479,20 @@ Partial Class frmBender
         Me.ToolTip1.SetToolTip(Me.cbBATInvert, "If checked will Invert the projection - only useful at Z5")
         Me.cbBATInvert.UseVisualStyleBackColor = True
         '
-        'gbBAT2
+        'gbBATZoom
         '
-        Me.gbBAT2.Controls.Add(Me.rbZoom1)
-        Me.gbBAT2.Controls.Add(Me.rbZoom5)
-        Me.gbBAT2.Controls.Add(Me.rbZoom2)
-        Me.gbBAT2.Controls.Add(Me.rbZoom4)
-        Me.gbBAT2.Controls.Add(Me.rbZoom3)
-        Me.gbBAT2.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.gbBAT2.Location = New System.Drawing.Point(101, 22)
-        Me.gbBAT2.Name = "gbBAT2"
-        Me.gbBAT2.Size = New System.Drawing.Size(149, 76)
-        Me.gbBAT2.TabIndex = 10
-        Me.gbBAT2.TabStop = False
-        Me.gbBAT2.Text = "Zoom"
+        Me.gbBATZoom.Controls.Add(Me.rbZoom1)
+        Me.gbBATZoom.Controls.Add(Me.rbZoom5)
+        Me.gbBATZoom.Controls.Add(Me.rbZoom2)
+        Me.gbBATZoom.Controls.Add(Me.rbZoom4)
+        Me.gbBATZoom.Controls.Add(Me.rbZoom3)
+        Me.gbBATZoom.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.gbBATZoom.Location = New System.Drawing.Point(101, 22)
+        Me.gbBATZoom.Name = "gbBATZoom"
+        Me.gbBATZoom.Size = New System.Drawing.Size(149, 76)
+        Me.gbBATZoom.TabIndex = 10
+        Me.gbBATZoom.TabStop = False
+        Me.gbBATZoom.Text = "Zoom"
         '
         'rbZoom1
         '
@@ -546,19 +546,19 @@ Partial Class frmBender
         Me.rbZoom3.Text = "2xx"
         Me.rbZoom3.UseVisualStyleBackColor = True
         '
-        'gbBAT1
+        'gbBATRotation
         '
-        Me.gbBAT1.Controls.Add(Me.rbRotationW)
-        Me.gbBAT1.Controls.Add(Me.rbRotationS)
-        Me.gbBAT1.Controls.Add(Me.rbRotationE)
-        Me.gbBAT1.Controls.Add(Me.rbRotationN)
-        Me.gbBAT1.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.gbBAT1.Location = New System.Drawing.Point(7, 22)
-        Me.gbBAT1.Name = "gbBAT1"
-        Me.gbBAT1.Size = New System.Drawing.Size(88, 76)
-        Me.gbBAT1.TabIndex = 9
-        Me.gbBAT1.TabStop = False
-        Me.gbBAT1.Text = "Rotation"
+        Me.gbBATRotation.Controls.Add(Me.rbRotationW)
+        Me.gbBATRotation.Controls.Add(Me.rbRotationS)
+        Me.gbBATRotation.Controls.Add(Me.rbRotationE)
+        Me.gbBATRotation.Controls.Add(Me.rbRotationN)
+        Me.gbBATRotation.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.gbBATRotation.Location = New System.Drawing.Point(7, 22)
+        Me.gbBATRotation.Name = "gbBATRotation"
+        Me.gbBATRotation.Size = New System.Drawing.Size(88, 76)
+        Me.gbBATRotation.TabIndex = 9
+        Me.gbBATRotation.TabStop = False
+        Me.gbBATRotation.Text = "Rotation"
         '
         'rbRotationW
         '
@@ -784,10 +784,10 @@ Partial Class frmBender
         Me.gbCurve.PerformLayout()
         Me.gbBAT.ResumeLayout(False)
         Me.gbBAT.PerformLayout()
-        Me.gbBAT2.ResumeLayout(False)
-        Me.gbBAT2.PerformLayout()
-        Me.gbBAT1.ResumeLayout(False)
-        Me.gbBAT1.PerformLayout()
+        Me.gbBATZoom.ResumeLayout(False)
+        Me.gbBATZoom.PerformLayout()
+        Me.gbBATRotation.ResumeLayout(False)
+        Me.gbBATRotation.PerformLayout()
         Me.gbDiagonal.ResumeLayout(False)
         Me.gbDiagonal.PerformLayout()
         CType(Me.nudHeight2, System.ComponentModel.ISupportInitialize).EndInit()
@@ -828,13 +828,13 @@ Partial Class frmBender
     Friend WithEvents chkBackFill As CheckBox
     Friend WithEvents dlgSaveFile As SaveFileDialog
     Friend WithEvents gbBAT As System.Windows.Forms.GroupBox
-    Friend WithEvents gbBAT2 As System.Windows.Forms.GroupBox
+    Friend WithEvents gbBATZoom As System.Windows.Forms.GroupBox
     Friend WithEvents rbZoom1 As System.Windows.Forms.RadioButton
     Friend WithEvents rbZoom5 As System.Windows.Forms.RadioButton
     Friend WithEvents rbZoom2 As System.Windows.Forms.RadioButton
     Friend WithEvents rbZoom4 As System.Windows.Forms.RadioButton
     Friend WithEvents rbZoom3 As System.Windows.Forms.RadioButton
-    Friend WithEvents gbBAT1 As System.Windows.Forms.GroupBox
+    Friend WithEvents gbBATRotation As System.Windows.Forms.GroupBox
     Friend WithEvents rbRotationW As System.Windows.Forms.RadioButton
     Friend WithEvents rbRotationS As System.Windows.Forms.RadioButton
     Friend WithEvents rbRotationE As System.Windows.Forms.RadioButton

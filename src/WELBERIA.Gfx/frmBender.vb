@@ -426,8 +426,8 @@ Public Class frmBender
     Private Sub BAT(Enable As Boolean)
         If Enable Then
             gbBAT.ForeColor = Color.Maroon
-            gbBAT1.Enabled = True
-            gbBAT2.Enabled = True
+            gbBATRotation.Enabled = True
+            gbBATZoom.Enabled = True
             ' The radio buttons are set again from the stored values whenever BAT mode is entered.
             Select Case zBatRot
                 Case 0 : Me.rbRotationN.Checked = True
@@ -445,8 +445,8 @@ Public Class frmBender
             cbBATInvert.Enabled = True
         Else
             gbBAT.ForeColor = Color.Gray
-            gbBAT1.Enabled = False
-            gbBAT2.Enabled = False
+            gbBATRotation.Enabled = False
+            gbBATZoom.Enabled = False
             cbBATInvert.Enabled = False
         End If
     End Sub

@@ -60,7 +60,7 @@ Public Class BenderTests
     Public Sub GroupBoxClickPicksMode()
         Using f As frmBender = OpenBender()
             Dim groups As GroupBox() = {f.gb90Curve, f.gbCurve, f.gbSCurve, f.gbDiagonal, f.gbBAT}
-            Dim owned As Control() = {f.nudBoxSize, f.nudAngle, f.nudWidth, f.nudWidth2, f.gbBAT1}
+            Dim owned As Control() = {f.nudBoxSize, f.nudAngle, f.nudWidth, f.nudWidth2, f.gbBATRotation}
             Dim handlers As String() = {"gb90Curve_Click", "gbCurve_Click", "gbSCurve_Click", "gbDiagonal_Click", "gbBAT_Click"}
             For i As Integer = 4 To 0 Step -1
                 Run(f, handlers(i))
