@@ -16,15 +16,13 @@ Partial Public Class WELBERIABitmapClass
     Private Shared Function ColorCorrectF(ByVal a As Single, ByVal r As Single, ByVal g As Single, ByVal b As Single, ByVal cconv As NightColorConversion) As ColorF
         ' Each channel is scaled by a factor linear in itself, c × (F0 + F1 × c); alpha passes
         ' through unchanged.
-        Dim CC As New ColorF(a, r * (cconv.RF0 + cconv.RF1 * r), g * (cconv.GF0 + cconv.GF1 * g), b * (cconv.BF0 + cconv.BF1 * b))
-        Return CC
+        Return New ColorF(a, r * (cconv.RF0 + cconv.RF1 * r), g * (cconv.GF0 + cconv.GF1 * g), b * (cconv.BF0 + cconv.BF1 * b))
     End Function 'ColorCorrectF
     Private Shared Function AlphaBlendF(ByVal bg As ColorF, ByVal detail As ColorF) As ColorF
         ' detail.A is on the 0–255 scale, so A = 128 weights the detail by about 0.502. The
         ' result keeps the background's alpha.
         Dim af As Single = detail.A / 255.0F
-        Dim TC As New ColorF(bg.A, bg.R * (1 - af) + detail.R * af, bg.G * (1 - af) + detail.G * af, bg.B * (1 - af) + detail.B * af)
-        Return TC
+        Return New ColorF(bg.A, bg.R * (1 - af) + detail.R * af, bg.G * (1 - af) + detail.G * af, bg.B * (1 - af) + detail.B * af)
     End Function
     Private Shared Function AlphaUnblend(ByVal BlendedColor As ColorF, ByVal GroundColor As ColorF) As ColorF
         Dim r, g As Single
@@ -819,9 +817,6 @@ Partial Public Class WELBERIABitmapClass
         End Try
     End Function 'TileBATArray
 
-#End Region
-
-#Region "ImageConversion"
 #End Region
 
 End Class ' WELBERIABitmapClass

@@ -7,8 +7,6 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
 
 #Region "Minor functions"
 
-    'Number of live classes (for rudimentary leak testing)
-
     'Bitmap rows start on 4-byte stroke offsets.
     'This function maps a width to the modulo offset.
     Private Shared Function zBMPRowModulo(ByVal Width As Int32, ByVal BitsPerPixel As Int32) As Int32
@@ -57,11 +55,6 @@ Partial Public Class WELBERIABitmapClass : Implements IDisposable
 
     End Function
 
-#End Region
-
-#Region "Internals"
-    'Bitmap memory
-    'GCHandle for locking user defined arrays so they don't move (filter tables)
 #End Region
 
 #Region "IDisposable"

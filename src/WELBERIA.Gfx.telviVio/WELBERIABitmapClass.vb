@@ -34,9 +34,11 @@ Partial Public Class WELBERIABitmapClass
     Private Const Mitchell_support As Double = 2.0
     Private Const BHWSinc_support As Double = 3.0
 
+    'Bitmap memory
     Private zBM As Bitmap
     Private zBitmapData As BitmapData
     Private zBMisLocked As Boolean
+    'GCHandle for locking user defined arrays so they don't move (LockBits in a USER_ mode)
     Private zArrayLock As GCHandle
     Private zDiskFormat As PixelFormat
     Private disposed As Boolean
@@ -146,6 +148,7 @@ Partial Public Class WELBERIABitmapClass
         New SampleFilterFunction(AddressOf BHWSinc_Filter, BHWSinc_support),
         New SampleFilterFunction(AddressOf custom_filter, custom_support)}
 
+    'Number of live classes (for rudimentary leak testing)
     Private Shared zRefCount As Integer = 0
 
     'Save Bitmap to A .BMP File 
